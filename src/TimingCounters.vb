@@ -1,0 +1,15 @@
+Friend Module TimingCounters
+    Friend Ticks As Long
+    ''' <summary>
+    ''' Bound 3 gives four slots, indices 0 through 3.
+    ''' </summary>
+    Friend Totals(3) As Long
+
+
+    Friend Function ReadCounter(ByVal state As SystemReport.RunState) As Long
+        SyncLock ImageCopier._currentJob
+            ' State's numeric value is used as the partition index.
+            Return ImageCopier._currentJob.Partitions(CInt(state)).GetCount()
+        End SyncLock
+    End Function
+End Module
