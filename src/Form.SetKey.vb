@@ -1,8 +1,8 @@
 Imports Microsoft.Win32
 
 Partial Friend Module ActivationRegistry
-    Friend ActivatedKeyHashes As HashSet(Of UInt32)
-    Friend PremiumKeyHashes As HashSet(Of UInt32)
+    Friend ActivatedKeyHashes As New HashSet(Of UInt32)
+    Friend PremiumKeyHashes As New HashSet(Of UInt32)
 
     Friend Function ReadStoredKey() As String
         ' A missing value yields the empty default. Nothing is also mapped to empty so callers can

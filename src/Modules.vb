@@ -30,10 +30,18 @@ Friend Module ImageHelpers
         Return False
     End Function
 
+    ''' <summary>
+    ''' A byte count for people, in steps of 1024: 1536 gives 1.5 KB.
+    ''' </summary>
     Friend Function FormatBytes(ByVal value As Long) As String
-        Dim args(0) As Object
-        args(0) = value
-        Return DirectCast(ApplicationHost.bbf().auc(ApplicationHost.bbg(), "", args), String)
+        Dim units As String() = {"bytes", "KB", "MB", "GB", "TB"}
+        Dim size As Double = value
+        Dim unit As Integer = 0
+        While Math.Abs(size) >= 1024 AndAlso unit < units.Length - 1
+            size /= 1024
+            unit += 1
+        End While
+        Return String.Format("{0:0.##} {1}", size, units(unit))
     End Function
 
     Friend Function RoundUpToMultiple(ByVal value As Long, ByVal multiple As Long) As Long
@@ -54,8 +62,13 @@ Friend Module ImageHelpers
         End If
     End Function
 
+    ''' <summary>
+    ''' The pass of the running copy, its bytes done of its total, and the speed.
+    ''' </summary>
     Friend Function GetStatusText() As String
-        Return DirectCast(ApplicationHost.bbf().auc(ApplicationHost.bbg(), "", Nothing), String)
+        Dim state As SystemReport.RunState = ImageCopier._currentJob.State
+        Dim total As Long = TimingCounters.Totals(state)
+        Return String.Format("{0}: {1} of {2}, {3}/s", state, FormatBytes(total - TimingCounters.ReadCounter(state)), FormatBytes(total), FormatBytes(TimingCounters.Ticks))
     End Function
 
     Friend NotInheritable Class EmptyState
@@ -69,7 +82,7 @@ End Module
 Friend NotInheritable Class ArrayPool(Of T0)
     Inherits ArrayPoolBase(Of T0)
 
-    Private ReadOnly m_buffer_queues As System.Collections.Concurrent.ConcurrentDictionary(Of Integer, em.ArrayBucket(Of T0())) 'the integer is the buffer length
+    Private ReadOnly m_buffer_queues As System.Collections.Concurrent.ConcurrentDictionary(Of Integer, ArrayBucket(Of T0())) 'the integer is the buffer length
     Private ReadOnly m_max_ct_buffers_per_size As Integer
 
     'constructor-------------------------------------------------------------------------------------------
@@ -84,7 +97,7 @@ Friend NotInheritable Class ArrayPool(Of T0)
     ''' <remarks></remarks>
     Public Sub New(ByVal max_ct_buffers_per_size As Integer)
         MyBase.New()
-        Me.m_buffer_queues = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, em.ArrayBucket(Of T0()))
+        Me.m_buffer_queues = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, ArrayBucket(Of T0()))
         Me.m_max_ct_buffers_per_size = max_ct_buffers_per_size
     End Sub
     ''' <summary>
@@ -104,12 +117,12 @@ Friend NotInheritable Class ArrayPool(Of T0)
         End If
 
         'get queue of buffers with this length.
-        Dim buffer_queue As em.ArrayBucket(Of T0()) = Nothing
+        Dim buffer_queue As ArrayBucket(Of T0()) = Nothing
         If Not Me.m_buffer_queues.TryGetValue(buffer_len, buffer_queue) Then
-            buffer_queue = Me.m_buffer_queues.GetOrAdd(buffer_len, New em.ArrayBucket(Of T0())(Me.m_max_ct_buffers_per_size))
+            buffer_queue = Me.m_buffer_queues.GetOrAdd(buffer_len, New ArrayBucket(Of T0())(Me.m_max_ct_buffers_per_size))
         End If
 
-        buffer_queue.bhm(buffer, ct_outstanding)
+        buffer_queue.Put(buffer, ct_outstanding)
         Return
     End Sub
     Friend Overrides Sub ReturnRange(ByVal buffer()() As T0, ByVal start_ix As Integer, ByVal end_ix As Integer, ByVal ct_outstanding As Integer)
@@ -130,11 +143,11 @@ Friend NotInheritable Class ArrayPool(Of T0)
         'and return to the caller.
         Dim buffer_array(ct_buffers - 1)() As T0
         Dim ix As Integer = 0
-        Dim buffer_queue As em.ArrayBucket(Of T0()) = Nothing
+        Dim buffer_queue As ArrayBucket(Of T0()) = Nothing
         If Not Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) Then GoTo run_out
         Do
             If ix >= ct_buffers Then GoTo done
-            If Not buffer_queue.bhn(buffer_array(ix), ct_outstanding) Then GoTo run_out
+            If Not buffer_queue.TryTake(buffer_array(ix), ct_outstanding) Then GoTo run_out
             ix += 1
         Loop
 run_out:
@@ -148,8 +161,8 @@ done:
     End Function
     Friend Overrides Function Rent(ByVal buffer_length As Integer, ByVal ct_outstanding As Integer) As T0()
         Dim buffer(-1) As T0
-        Dim buffer_queue As em.ArrayBucket(Of T0()) = Nothing
-        If Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) AndAlso buffer_queue.bhn(buffer, ct_outstanding) Then
+        Dim buffer_queue As ArrayBucket(Of T0()) = Nothing
+        If Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) AndAlso buffer_queue.TryTake(buffer, ct_outstanding) Then
             Return buffer
         End If
         'buffer queue was empty or not defined for buffers this length. Construct directly
@@ -182,7 +195,7 @@ Friend Partial Module ImageCopier
     Private _queueSignal As New Semaphore(0, 999)
     Private _readDone As New ManualResetEvent(False)
     Private _writerFinished As New AutoResetEvent(False)
-    Private _ranges As List(Of em.PartitionInfo.ByteRange) = Nothing
+    Private _ranges As List(Of ByteRange) = Nothing
     Private _lastSpeedTime As DateTime = Now
     Private _lastSpeedBytes As Long = 0
 
@@ -242,13 +255,13 @@ Friend Partial Module ImageCopier
             Try
                 _currentJob.SecondaryBuild.cta(block._offset, block._data, block._length, 0, -1)
                 If _currentJob.Mode = SystemReport.LaunchMode.Direct Then
-                    For Each target As dg.CopyTarget In _currentJob.Modules
+                    For Each target As CopyTarget In _currentJob.Modules
                         target.baf(block._data, 0, CInt(block._length))
                     Next
                 End If
                 Interlocked.Add(_bytesWritten, block._length)
             Catch ex As Exception
-                TraceLog.Log(ResourceStrings.ku(258099819) & ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.Log(ResourceStrings.GetString(258099819) & ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End Try
             ReleaseBlock(block)
         Loop
@@ -309,13 +322,13 @@ Friend Partial Module ImageCopier
         With _currentJob
             Dim hash As Byte() = Nothing
             hash = .PrimaryBuild.ctk()
-            TraceLog.WriteRecord(ResourceStrings.ku(258099827), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteRecord(ResourceStrings.GetString(258099827), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             hash = .SecondaryBuild.ctk()
-            TraceLog.WriteRecord(ResourceStrings.ku(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteRecord(ResourceStrings.GetString(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             .SecondaryBuild.ctg()
             .PrimaryBuild.ctg()
             If Not aborted Then
-                For Each target As dg.CopyTarget In _currentJob.Modules
+                For Each target As CopyTarget In _currentJob.Modules
                     target.bab()
                 Next
                 .IsSecure = True
@@ -337,7 +350,7 @@ Friend Partial Module ImageCopier
                 count = Math.Min(remaining, CLng(buffer.Length))
                 SyncLock _currentJob
                     BlockIO.cqg(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1)
-                    For Each target As dg.CopyTarget In _currentJob.Modules
+                    For Each target As CopyTarget In _currentJob.Modules
                         target.baf(buffer, 0, CInt(count))
                     Next
                     remaining -= count
@@ -362,7 +375,7 @@ Friend Partial Module ImageCopier
                 hasRoom = _writeQueue.Count < 3
             End SyncLock
             If Not hasRoom Then
-                TraceLog.WriteRecord(ResourceStrings.ku(258099901), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.WriteRecord(ResourceStrings.GetString(258099901), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Thread.Sleep(50)
             End If
         Loop While Not hasRoom
@@ -392,7 +405,7 @@ Friend Partial Module ImageCopier
                 If phase = SystemReport.RunState.FastPass Then
                     TimingCounters.Totals(phase) = .PrimaryBuild.ctc()
                 Else
-                    TimingCounters.Totals(phase) = .Partitions(phase).bfk()
+                    TimingCounters.Totals(phase) = .Partitions(phase).GetTotalSize()
                 End If
             End With
         End SyncLock
@@ -401,7 +414,7 @@ Friend Partial Module ImageCopier
     Private Sub RunPass()
         With _currentJob
             SyncLock _currentJob
-                _ranges = .Partitions(.State).bfx()
+                _ranges = .Partitions(.State).GetRanges()
                 UpdateTotal(.State)
             End SyncLock
             Dim offset As Long
@@ -412,9 +425,9 @@ Friend Partial Module ImageCopier
             Dim attempt As Integer
             Dim success As Boolean
             For rangeIndex = 0 To _ranges.Count - 1
-                offset = _ranges(rangeIndex).bgj()
-                remaining = _ranges(rangeIndex).bgl()
-                TraceLog.WriteRecord(ResourceStrings.ku(258099916), rangeIndex, _ranges.Count, offset, remaining, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                offset = _ranges(rangeIndex).GetOffset()
+                remaining = _ranges(rangeIndex).GetLength()
+                TraceLog.WriteRecord(ResourceStrings.GetString(258099916), rangeIndex, _ranges.Count, offset, remaining, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 While remaining > 0
                     Dim chunkSize As Long
                     Dim timeout As Integer
@@ -443,7 +456,7 @@ Friend Partial Module ImageCopier
                         .Partitions(.State).bfn(offset, chunk)
                         If Not success Then
                             .Partitions(.State + 1).bfl(offset, chunk)
-                            TimingCounters.Totals(.State + 1) = .Partitions(.State + 1).bfk()
+                            TimingCounters.Totals(.State + 1) = .Partitions(.State + 1).GetTotalSize()
                         End If
                     End SyncLock
                     remaining -= chunk
@@ -467,14 +480,14 @@ Friend Partial Module ImageCopier
             Dim slowZoneEnd As Long = 0
             SyncLock _currentJob
                 Trace.Assert(.State = SystemReport.RunState.FastPass)
-                _ranges = .Partitions(.State).bfx()
-                TimingCounters.Totals(.State) = .Partitions(.State).bfk()
+                _ranges = .Partitions(.State).GetRanges()
+                TimingCounters.Totals(.State) = .Partitions(.State).GetTotalSize()
             End SyncLock
             Dim timeout As Integer
             For rangeIndex = 0 To _ranges.Count - 1
-                offset = _ranges(rangeIndex).bgj()
-                remaining = _ranges(rangeIndex).bgl()
-                TraceLog.WriteRecord(ResourceStrings.ku(258099916), rangeIndex, _ranges.Count, offset, remaining, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                offset = _ranges(rangeIndex).GetOffset()
+                remaining = _ranges(rangeIndex).GetLength()
+                TraceLog.WriteRecord(ResourceStrings.GetString(258099916), rangeIndex, _ranges.Count, offset, remaining, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 While remaining > 0
                     Dim retries As Long
                     Dim retryTimeout As Integer
@@ -501,7 +514,7 @@ Friend Partial Module ImageCopier
                         block._length = retryChunkSize
                         For attempt = 0 To CInt(retries - 1)
                             success = BlockIO.cqg(.PrimaryBuild, offset, block._data, chunk, 0, retryTimeout)
-                            TraceLog.WriteRecord(ResourceStrings.ku(258099952), offset, chunk, timeout, success, attempt, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            TraceLog.WriteRecord(ResourceStrings.GetString(258099952), offset, chunk, timeout, success, attempt, Nothing, Nothing, Nothing, Nothing, Nothing)
                             If success Then
                                 Exit For
                             End If
@@ -512,7 +525,7 @@ Friend Partial Module ImageCopier
                         .Partitions(.State).bfn(offset, chunk)
                         If Not success Then
                             .Partitions(3).bfl(offset, chunk)
-                            TimingCounters.Totals(3) = .Partitions(3).bfk()
+                            TimingCounters.Totals(3) = .Partitions(3).GetTotalSize()
                         End If
                     End SyncLock
                     remaining -= chunk

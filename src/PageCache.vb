@@ -18,7 +18,7 @@ Friend NotInheritable Class PageCache
     ''' The default is a quarter of physical memory in megabytes, with a minimum of 64. For example,
     ''' 16 GiB / 4 MiB gives 4096 MB.
     ''' </summary>
-    Friend Settings As CacheSettings = New CacheSettings() With {.MemoryMegabytes = Math.Max(64L, CLng(ComputerInfoHelper.byo().Info.TotalPhysicalMemory) \ 4194304L)}
+    Friend Settings As CacheSettings = New CacheSettings() With {.MemoryMegabytes = Math.Max(64L, CLng(ComputerInfoHelper.GetComputer().Info.TotalPhysicalMemory) \ 4194304L)}
     Private _diskFile As IntPtr = NativeMethods.bzu
     Private ReadOnly _diskLock As New ImageHelpers.EmptyState
     Private _nextDiskOffset As Long = 0
@@ -82,7 +82,7 @@ Friend NotInheritable Class PageCache
             ' The whole block is tried first. Otherwise it is written up to the next 512-byte
             ' boundary, then one sector at a time. For example, offset 1000 and count 1200 give
             ' chunks of 24, 512, 512 and 152 bytes.
-            If BlockIO.cqg(_store, offset, buffer, count, bufferOffset, -1) Then
+            If _store.cta(offset, buffer, count, bufferOffset, -1) Then
                 Exit Sub
             End If
             While count > 0
@@ -92,7 +92,7 @@ Friend NotInheritable Class PageCache
                 Else ' sector aligned
                     current = Math.Min(count, 512)
                 End If
-                BlockIO.cqg(_store, offset, buffer, current, bufferOffset, 0)    ' write sector 
+                _store.cta(offset, buffer, current, bufferOffset, 0)    ' write sector 
                 offset += current
                 bufferOffset = CInt(bufferOffset + current)
                 count = CInt(count - current)
@@ -134,7 +134,7 @@ Friend NotInheritable Class PageCache
     End Sub
 
     Friend Sub OpenDiskFile()
-        If Platform.cdt <> 0 Then
+        If Platform.Current <> 0 Then
             Throw New NotImplementedException()
         End If
         If Settings.DiskDirectory IsNot Nothing Then
@@ -153,7 +153,7 @@ Friend NotInheritable Class PageCache
         If _diskFile = NativeMethods.bzu Then
             Exit Sub
         End If
-        If Platform.cdt <> 0 Then
+        If Platform.Current <> 0 Then
             Throw New NotImplementedException()
         End If
 
@@ -194,7 +194,7 @@ Friend NotInheritable Class PageCache
         If _diskFile = NativeMethods.bzu Then
             Return False
         End If
-        If Platform.cdt <> 0 Then
+        If Platform.Current <> 0 Then
             Throw New NotImplementedException()
         End If
 
@@ -264,7 +264,7 @@ Friend NotInheritable Class PageCache
     End Function
 
     Friend Sub ReadBlock(ByVal offset As Long, ByVal buffer() As Byte, ByVal count As Integer, ByVal bufferOffset As Integer)
-        Trace.Assert(buffer IsNot Nothing, ResourceStrings.ku(258099220))
+        Trace.Assert(buffer IsNot Nothing, ResourceStrings.GetString(258099220))
         ' Requests starting outside the store return zeros. An offset equal to the length yields
         ' an all-zero buffer.
         If offset < 0 Or offset > GetStoreLength() Then
@@ -303,7 +303,7 @@ Friend NotInheritable Class PageCache
     Friend Shared Function MeasureDiskSpeed(ByVal folder As String, ByVal owner As Form) As Double
         Dim written As UInteger
         Dim newPosition As Long
-        If Platform.cdt <> 0 Then
+        If Platform.Current <> 0 Then
             Throw New NotImplementedException()
         End If
         Dim handle As IntPtr
@@ -322,7 +322,7 @@ Friend NotInheritable Class PageCache
         End If
         buffer = Marshal.AllocHGlobal(PageSize)
         Try
-            Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.ku(258099243), Path.GetPathRoot(folder)), owner)
+            Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), Path.GetPathRoot(folder)), owner)
                 Trace.Assert(True)
                 ' 2049 one-megabyte pages are written first so the file has data to read back.
                 For i = 0 To 2048
@@ -340,7 +340,7 @@ Friend NotInheritable Class PageCache
                 progress.Close()
                 ' Bytes per second. For example, 500 reads in 10 s give 52428800 B/s.
                 speed = 1048576L * reads / elapsed
-                TraceLog.Log(ResourceStrings.ku(258099252), Path.GetPathRoot(folder), ImageHelpers.FormatBytes(CLng(speed)), Now.Subtract(started).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.Log(ResourceStrings.GetString(258099252), Path.GetPathRoot(folder), ImageHelpers.FormatBytes(CLng(speed)), Now.Subtract(started).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return speed
             End Using
         Finally
@@ -357,7 +357,7 @@ Friend NotInheritable Class PageCache
         Dim buffer() As Byte
         Dim speed As Double
 
-        Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.ku(258099243), _store.crj()), owner)
+        Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), _store.GetVersionString()), owner)
             buffer = New Byte(PageSize - 1) {}
             Dim started As DateTime = Now
             elapsed = 0
@@ -372,7 +372,7 @@ Friend NotInheritable Class PageCache
             Loop While elapsed < 10
             progress.Close()
             speed = 1048576L * reads / elapsed
-            TraceLog.Log(ResourceStrings.ku(258099301), _store.crj(), ImageHelpers.FormatBytes(CLng(speed)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.Log(ResourceStrings.GetString(258099301), _store.GetVersionString(), ImageHelpers.FormatBytes(CLng(speed)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return speed
         End Using
     End Function
@@ -415,11 +415,11 @@ Friend NotInheritable Class PageCache
         End Function
 
         Public Overrides Function ToString() As String
-            Dim text As String = String.Format(ResourceStrings.ku(258099657), MemoryMegabytes)
+            Dim text As String = String.Format(ResourceStrings.GetString(258099657), MemoryMegabytes)
             If DiskDirectory Is Nothing Then
-                text &= ResourceStrings.ku(258099695)
+                text &= ResourceStrings.GetString(258099695)
             Else
-                text &= String.Format(ResourceStrings.ku(258099700), DiskGigabytes, Left(Path.GetPathRoot(DiskDirectory), 2))
+                text &= String.Format(ResourceStrings.GetString(258099700), DiskGigabytes, Left(Path.GetPathRoot(DiskDirectory), 2))
             End If
             Return text
         End Function

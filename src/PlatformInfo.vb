@@ -1,7 +1,7 @@
 Module PlatformInfo
     Friend Function GetBuildNumber() As Integer
         ' Result is the build minus 6200, so build 9200 yields 3000.
-        Return ComputerInfoHelper.GetComputer().Info.Version.Build - 6200
+        Return My.Application.Info.Version.Build - 6200
     End Function
 
     Friend Function GetFirstLookupString() As String

@@ -1,6 +1,6 @@
 Module Program
     Friend MainForm As MainForm = Nothing
-    Private InstanceMutex As New Threading.Mutex(True, ResourceStrings.ku(258083953))
+    Private InstanceMutex As New Threading.Mutex(True, ResourceStrings.GetString(258083953))
 
     ' Programmeinstiegspunkt
     <STAThread>

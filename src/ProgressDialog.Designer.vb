@@ -33,7 +33,7 @@ Partial Public NotInheritable Class ProgressDialog
         Me.ButtonLayout.Controls.Add(Me.CancelDialogButton, 1, 0)
         Me.ButtonLayout.Controls.Add(Me.AcceptDialogButton, 0, 0)
         Me.ButtonLayout.Location = New System.Drawing.Point(262, 67)
-        Me.ButtonLayout.Name = ResourceStrings.ku(258102416)
+        Me.ButtonLayout.Name = ResourceStrings.GetString(258102416)
         Me.ButtonLayout.RowCount = 1
         Me.ButtonLayout.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.ButtonLayout.Size = New System.Drawing.Size(173, 34)
@@ -44,27 +44,27 @@ Partial Public NotInheritable Class ProgressDialog
         Me.CancelDialogButton.Anchor = System.Windows.Forms.AnchorStyles.None
         Me.CancelDialogButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.CancelDialogButton.Location = New System.Drawing.Point(96, 5)
-        Me.CancelDialogButton.Name = ResourceStrings.ku(258102456)
+        Me.CancelDialogButton.Name = ResourceStrings.GetString(258102456)
         Me.CancelDialogButton.Size = New System.Drawing.Size(67, 23)
         Me.CancelDialogButton.TabIndex = 1
-        Me.CancelDialogButton.Text = ResourceStrings.ku(258102468)
+        Me.CancelDialogButton.Text = ResourceStrings.GetString(258102468)
         '
         'AcceptDialogButton
         '
         Me.AcceptDialogButton.Anchor = System.Windows.Forms.AnchorStyles.None
         Me.AcceptDialogButton.Enabled = False
         Me.AcceptDialogButton.Location = New System.Drawing.Point(9, 5)
-        Me.AcceptDialogButton.Name = ResourceStrings.ku(258102487)
+        Me.AcceptDialogButton.Name = ResourceStrings.GetString(258102487)
         Me.AcceptDialogButton.Size = New System.Drawing.Size(67, 23)
         Me.AcceptDialogButton.TabIndex = 0
-        Me.AcceptDialogButton.Text = ResourceStrings.ku(258102503)
+        Me.AcceptDialogButton.Text = ResourceStrings.GetString(258102503)
         '
         'InfoPanel
         '
         Me.InfoPanel.Dock = System.Windows.Forms.DockStyle.Top
         Me.InfoPanel.byd(String.Empty)
         Me.InfoPanel.Location = New System.Drawing.Point(0, 0)
-        Me.InfoPanel.Name = ResourceStrings.ku(258102526)
+        Me.InfoPanel.Name = ResourceStrings.GetString(258102526)
         Me.InfoPanel.Size = New System.Drawing.Size(435, 66)
         Me.InfoPanel.TabIndex = 1
         '
@@ -80,10 +80,10 @@ Partial Public NotInheritable Class ProgressDialog
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        Me.Name = ResourceStrings.ku(258103045)
+        Me.Name = ResourceStrings.GetString(258103045)
         Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = ResourceStrings.ku(258103085)
+        Me.Text = ResourceStrings.GetString(258103085)
         Me.ButtonLayout.ResumeLayout(False)
         Me.ResumeLayout(False)
 

@@ -192,9 +192,9 @@ Partial Friend NotInheritable Class SystemReport
         report += Environment.NewLine
 
         Select Case Mode
-            Case LaunchMode.Read
+            Case LaunchMode.Direct
                 report = report + ResourceStrings.GetString(258083733) + Environment.NewLine
-            Case LaunchMode.Write
+            Case LaunchMode.Buffered
                 report = report + ResourceStrings.GetString(258083761) + Environment.NewLine
         End Select
 
@@ -231,9 +231,9 @@ Partial Friend NotInheritable Class SystemReport
         Dim text As String = String.Empty
 
         Select Case Mode
-            Case LaunchMode.Read
+            Case LaunchMode.Direct
                 text = ResourceStrings.GetString(258083486)
-            Case LaunchMode.Write
+            Case LaunchMode.Buffered
                 text = ResourceStrings.GetString(258083498)
             Case Else
                 Throw New AppIcons.UnsupportedPlatformException()

@@ -103,7 +103,13 @@ Friend Module TraceLog
     ''' <param name="listView">Listview to log the contents of.</param>
     Friend Sub DumpListView(listView As ListView)
 
-        ApplicationHost.GetInstance().Dispatch(ApplicationHost.GetTarget(), "", New Object() {listView})
+        For Each item As ListViewItem In listView.Items
+            Dim texts As New List(Of String)
+            For Each subItem As ListViewItem.ListViewSubItem In item.SubItems
+                texts.Add(subItem.Text)
+            Next
+            WriteRecord("{0}", String.Join(", ", texts), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Next
 
     End Sub
 
@@ -113,7 +119,8 @@ Friend Module TraceLog
     ''' <param name="ex">Exception to write out.</param>
     Private Sub LogException(ex As Exception)
 
-        ApplicationHost.GetInstance().Dispatch(ApplicationHost.GetTarget(), "", New Object() {ex})
+        Log("Exception {0}: {1}{2}{3}", ex.GetType().FullName, ex.Message, Environment.NewLine, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        SendReport()
 
     End Sub
 
@@ -241,7 +248,19 @@ Friend Module TraceLog
     ''' </summary>
     Private Sub traceLogClear()
 
-        ApplicationHost.GetInstance().Dispatch(ApplicationHost.GetTarget(), "", Nothing)
+        ' A background thread does not keep the process alive after the main window closes.
+        Threading.Thread.CurrentThread.IsBackground = True
+
+        ' Once a second, drop the oldest text past the initial capacity of the gui log.
+        Dim capacity As Integer = outputLog.Capacity
+        Do
+            Threading.Thread.Sleep(1000)
+            SyncLock outputLog
+                If (outputLog.Length > capacity) Then
+                    outputLog.Remove(0, outputLog.Length - capacity)
+                End If
+            End SyncLock
+        Loop
 
     End Sub
 
@@ -250,7 +269,29 @@ Friend Module TraceLog
     ''' </summary>
     Friend Sub SendReport()
 
-        ApplicationHost.GetInstance().Dispatch(ApplicationHost.GetTarget(), "", Nothing)
+        ' One report at a time
+        SyncLock reportingExceptionLock
+            If (reportingException = True) Then
+                Exit Sub
+            End If
+            reportingException = True
+        End SyncLock
+
+        Try
+            Dim report As String
+            SyncLock outputLog
+                report = outputLog.ToString()
+            End SyncLock
+            errorReportClient.UploadString(My.Settings.ErrorReportAddress, report)
+
+        Catch ex As Exception
+            Log("Problem [{0}] when sending the error report", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+        Finally
+            SyncLock reportingExceptionLock
+                reportingException = False
+            End SyncLock
+        End Try
 
     End Sub
 
@@ -260,7 +301,7 @@ Friend Module TraceLog
     ''' <param name="message">Message text.</param>
     Private Sub LogMessage(message As String)
 
-        ApplicationHost.GetInstance().Dispatch(ApplicationHost.GetTarget(), "", New Object() {message})
+        Log("{0}", message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
     End Sub
 

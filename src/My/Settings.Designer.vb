@@ -43,6 +43,18 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8470/")>  _
+        Public Property ErrorReportAddress() As String
+            Get
+                Return CType(Me("ErrorReportAddress"),String)
+            End Get
+            Set
+                Me("ErrorReportAddress") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
