@@ -1,0 +1,26 @@
+Public Class MainFormTests
+    <Fact>
+    Public Sub StartSessionCopiesAndSavesACompleteSession()
+        Dim source As String = RandomFile("form.src", 2 * 1048576 + 512)
+        Dim image As String = TempPath("form.img")
+        Dim target As String = TempPath("form.copy")
+        Using form As New MainForm()
+            form.Show()
+            form.SourceTextBox.Text = source
+            form.ImageTextBox.Text = image
+            form.TargetTextBox.Text = target
+            form.AddTargetButton.PerformClick()
+            form.BufferedCheckBox.Checked = True
+            form.StartSession().Join()
+        End Using
+        Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(image))
+        Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
+
+        Dim session As New SystemReport()
+        session.Load(image & ".xml")
+        Assert.True(session.IsSecure)
+        Assert.Equal(SystemReport.LaunchMode.Buffered, session.Mode)
+        Assert.Equal(0, session.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
+        Assert.Equal(Md5(source), session.Modules(0).GetHash())
+    End Sub
+End Class
