@@ -99,7 +99,7 @@ Partial Public NotInheritable Class MainForm
         Me.ClientSize = New System.Drawing.Size(560, 420)
         Me.Controls.Add(Me.MainLayout)
         Me.Name = "MainForm"
-        Me.Text = "Disk Imager"
+        Me.Text = "Copy to image"
         Me.MainLayout.ResumeLayout(False)
         Me.MainLayout.PerformLayout()
         Me.ResumeLayout(False)

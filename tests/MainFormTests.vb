@@ -1,3 +1,5 @@
+Imports System.Windows.Forms
+
 Public Class MainFormTests
     <Fact>
     Public Sub StartSessionCopiesAndSavesACompleteSession()
@@ -12,6 +14,12 @@ Public Class MainFormTests
             form.AddTargetButton.PerformClick()
             form.BufferedCheckBox.Checked = True
             form.StartSession().Join()
+            Application.DoEvents()
+            Assert.Contains(Path.GetFileName(image), form.ReportTextBox.Text)
+
+            form.ReportTextBox.Clear()
+            Assert.Null(form.StartSession())
+            Assert.Contains(target, form.ReportTextBox.Text)
         End Using
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(image))
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
