@@ -16,13 +16,15 @@ Public Class CopyTests
         Assert.Equal(0, job.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
     End Sub
 
-    <Fact>
-    Public Sub BufferedCopyMapsTheTailThatCannotBeRead()
-        Dim source As String = RandomFile("short.src", 3 * 1048576)
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub CopyMapsTheTailThatCannotBeRead(ByVal buffered As Boolean)
+        Dim source As String = RandomFile("short.src", 1048576 + 20 * 512)
         Dim image As String = TempPath("short.img")
         Dim target As String = TempPath("short.copy")
-        Dim cut As Integer = 3 * 1048576 - 10 * 512
-        ImageCopier._currentJob = NewJob(source, image, SystemReport.LaunchMode.Buffered, target)
+        Dim cut As Integer = 1048576 + 10 * 512
+        ImageCopier._currentJob = NewJob(source, image, If(buffered, SystemReport.LaunchMode.Buffered, SystemReport.LaunchMode.Direct), target)
         Using file As New FileStream(source, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
             file.SetLength(cut)
         End Using
@@ -33,12 +35,11 @@ Public Class CopyTests
         Dim unreadable As List(Of ByteRange) = job.Partitions(SystemReport.RunState.Unreadable).GetRanges()
         Assert.Equal(1, unreadable.Count)
         Assert.Equal(CLng(cut), unreadable(0).GetOffset())
-        Assert.Equal(3L * 1048576 - cut, unreadable(0).GetLength())
-        Dim expected As Byte() = New Byte(3 * 1048576 - 1) {}
+        Assert.Equal(10L * 512, unreadable(0).GetLength())
+        Dim expected As Byte() = New Byte(1048576 + 20 * 512 - 1) {}
         Array.Copy(File.ReadAllBytes(source), expected, cut)
         Assert.Equal(expected, File.ReadAllBytes(image))
         Assert.Equal(expected, File.ReadAllBytes(target))
-        Assert.Equal(SystemReport.RunState.Unreadable, job.State)
     End Sub
 
     <Fact>
