@@ -44,6 +44,13 @@ Friend NotInheritable Class CopyTarget
         _stream.Close()
     End Sub
 
+    ''' <summary>
+    ''' Close the file, the hash unfinished, so that a later session can go on with it.
+    ''' </summary>
+    Friend Sub Close()
+        _stream.Close()
+    End Sub
+
     Friend Function GetName() As String
         Return _path
     End Function

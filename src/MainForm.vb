@@ -14,6 +14,7 @@ Partial Public NotInheritable Class MainForm
     Friend Const Retries As Integer = 3
 
     Private WithEvents Progress As ProgressDialog = Nothing
+    Private Copier As Thread = Nothing
 
     Public Sub New()
         InitializeComponent()
@@ -98,19 +99,20 @@ Partial Public NotInheritable Class MainForm
         ImageCopier._currentJob = job
         ImageCopier._state = ImageCopier.CopyState.Idle
 
-        Dim copier As New Thread(Sub()
-                                     ImageCopier.CopyImage()
-                                     job.Save(sessionFile)
-                                     BeginInvoke(New Action(Sub() ShowReport(job)))
-                                 End Sub)
-        copier.IsBackground = True
-        copier.Start()
+        Copier = New Thread(Sub()
+                                ImageCopier.CopyImage()
+                                job.Save(sessionFile)
+                                job.Modules.ForEach(Sub(target) target.Close())
+                                BeginInvoke(New Action(Sub() ShowReport(job)))
+                            End Sub)
+        Copier.IsBackground = True
+        Copier.Start()
 
         StartButton.Enabled = False
         Progress = New ProgressDialog()
         Progress.Show(Me)
         ProgressTimer.Start()
-        Return copier
+        Return Copier
     End Function
 
     Private Sub ShowReport(ByVal job As SystemReport)
@@ -134,6 +136,17 @@ Partial Public NotInheritable Class MainForm
         ProgressTimer.Stop()
         If ImageCopier._state <> ImageCopier.CopyState.Finished Then
             ImageCopier._state = ImageCopier.CopyState.AbortRequested
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Closing the window during a copy asks for an abort, as closing the progress dialog does, and
+    ''' waits for the session to be saved.
+    ''' </summary>
+    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+        If Copier IsNot Nothing AndAlso Copier.IsAlive Then
+            Progress_FormClosing(sender, e)
+            Copier.Join()
         End If
     End Sub
 

@@ -510,8 +510,8 @@ Friend Partial Module ImageCopier
                         If chunkSize > retryChunkSize Then
                             slowZoneEnd = offset + chunk
                         End If
-                        chunk = retryChunkSize
-                        block._length = retryChunkSize
+                        chunk = Math.Min(retryChunkSize, remaining)
+                        block._length = chunk
                         For attempt = 0 To CInt(retries - 1)
                             success = BlockIO.cqg(.PrimaryBuild, offset, block._data, chunk, 0, retryTimeout)
                             TraceLog.WriteRecord(ResourceStrings.GetString(258099952), offset, chunk, timeout, success, attempt, Nothing, Nothing, Nothing, Nothing, Nothing)

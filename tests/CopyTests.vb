@@ -20,7 +20,8 @@ Public Class CopyTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub CopyMapsTheTailThatCannotBeRead(ByVal buffered As Boolean)
-        Dim source As String = RandomFile("short.src", 1048576 + 20 * 512)
+        Dim length As Integer = 1048576 + 20 * 512 - 100
+        Dim source As String = RandomFile("short.src", length)
         Dim image As String = TempPath("short.img")
         Dim target As String = TempPath("short.copy")
         Dim cut As Integer = 1048576 + 10 * 512
@@ -35,8 +36,8 @@ Public Class CopyTests
         Dim unreadable As List(Of ByteRange) = job.Partitions(SystemReport.RunState.Unreadable).GetRanges()
         Assert.Equal(1, unreadable.Count)
         Assert.Equal(CLng(cut), unreadable(0).GetOffset())
-        Assert.Equal(10L * 512, unreadable(0).GetLength())
-        Dim expected As Byte() = New Byte(1048576 + 20 * 512 - 1) {}
+        Assert.Equal(CLng(length - cut), unreadable(0).GetLength())
+        Dim expected As Byte() = New Byte(length - 1) {}
         Array.Copy(File.ReadAllBytes(source), expected, cut)
         Assert.Equal(expected, File.ReadAllBytes(image))
         Assert.Equal(expected, File.ReadAllBytes(target))

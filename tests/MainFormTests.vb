@@ -31,4 +31,33 @@ Public Class MainFormTests
         Assert.Equal(0, session.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
         Assert.Equal(Md5(source), session.Modules(0).GetHash())
     End Sub
+
+    <Fact>
+    Public Sub StartSessionResumesAnAbortedCopyInTheSameWindow()
+        Dim source As String = RandomFile("abort.src", 32 * 1048576)
+        Dim image As String = TempPath("abort.img")
+        Dim target As String = TempPath("abort.copy")
+        Using form As New MainForm()
+            form.Show()
+            form.SourceTextBox.Text = source
+            form.ImageTextBox.Text = image
+            form.TargetTextBox.Text = target
+            form.AddTargetButton.PerformClick()
+            Dim copier As Threading.Thread = form.StartSession()
+            Threading.SpinWait.SpinUntil(Function() ImageCopier._state = ImageCopier.CopyState.Running)
+            form.OwnedForms(0).Close()
+            copier.Join()
+            Application.DoEvents()
+
+            form.StartSession().Join()
+            Application.DoEvents()
+        End Using
+        Assert.Equal(Md5(source), Md5(image))
+        Assert.Equal(Md5(source), Md5(target))
+
+        Dim session As New SystemReport()
+        session.Load(image & ".xml")
+        Assert.True(session.IsSecure)
+        Assert.Equal(Md5(source), session.Modules(0).GetHash())
+    End Sub
 End Class
