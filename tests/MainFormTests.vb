@@ -1,17 +1,22 @@
 Imports System.Windows.Forms
 
 Public Class MainFormTests
+    Private Shared Function ShowForm(ByVal source As String, ByVal image As String, ByVal target As String) As MainForm
+        Dim form As New MainForm()
+        form.Show()
+        form.SourceTextBox.Text = source
+        form.ImageTextBox.Text = image
+        form.TargetTextBox.Text = target
+        form.AddTargetButton.PerformClick()
+        Return form
+    End Function
+
     <Fact>
     Public Sub StartSessionCopiesAndSavesACompleteSession()
         Dim source As String = RandomFile("form.src", 2 * 1048576 + 512)
         Dim image As String = TempPath("form.img")
         Dim target As String = TempPath("form.copy")
-        Using form As New MainForm()
-            form.Show()
-            form.SourceTextBox.Text = source
-            form.ImageTextBox.Text = image
-            form.TargetTextBox.Text = target
-            form.AddTargetButton.PerformClick()
+        Using form As MainForm = ShowForm(source, image, target)
             form.BufferedCheckBox.Checked = True
             form.StartSession().Join()
             Application.DoEvents()
@@ -37,12 +42,7 @@ Public Class MainFormTests
         Dim source As String = RandomFile("abort.src", 32 * 1048576)
         Dim image As String = TempPath("abort.img")
         Dim target As String = TempPath("abort.copy")
-        Using form As New MainForm()
-            form.Show()
-            form.SourceTextBox.Text = source
-            form.ImageTextBox.Text = image
-            form.TargetTextBox.Text = target
-            form.AddTargetButton.PerformClick()
+        Using form As MainForm = ShowForm(source, image, target)
             Dim copier As Threading.Thread = form.StartSession()
             Threading.SpinWait.SpinUntil(Function() ImageCopier._state = ImageCopier.CopyState.Running)
             form.OwnedForms(0).Close()
