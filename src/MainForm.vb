@@ -76,6 +76,7 @@ Partial Public NotInheritable Class MainForm
             job.SecondaryBuild = New BlockStore(job.Build, job.PrimaryBuild.ctc())
             If job.IsSecure Then
                 ReportTextBox.Text = job.BuildReport()
+                job.Modules.ForEach(Sub(target) target.Close())
                 Return Nothing
             End If
         Else

@@ -51,6 +51,12 @@ Public Class MainFormTests
 
             form.StartSession().Join()
             Application.DoEvents()
+            Dim hash As String = BitConverter.ToString(Md5(source))
+            For start As Integer = 1 To 2
+                form.ReportTextBox.Clear()
+                Assert.Null(form.StartSession())
+                Assert.Contains(hash, form.ReportTextBox.Text)
+            Next
         End Using
         Assert.Equal(Md5(source), Md5(image))
         Assert.Equal(Md5(source), Md5(target))
