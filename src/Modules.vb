@@ -198,6 +198,7 @@ Friend Partial Module ImageCopier
     Private _ranges As List(Of ByteRange) = Nothing
     Private _lastSpeedTime As DateTime = Now
     Private _lastSpeedBytes As Long = 0
+    Private _incomplete As Boolean
 
     Private Function GetBlock() As CopyBlock
         Dim block As CopyBlock = Nothing
@@ -253,7 +254,9 @@ Friend Partial Module ImageCopier
                 block = _writeQueue.Dequeue()
             End SyncLock
             Try
-                _currentJob.SecondaryBuild.cta(block._offset, block._data, block._length, 0, -1)
+                If Not _currentJob.SecondaryBuild.cta(block._offset, block._data, block._length, 0, -1) Then
+                    _incomplete = True
+                End If
                 If _currentJob.Mode = SystemReport.LaunchMode.Direct Then
                     For Each target As CopyTarget In _currentJob.Modules
                         target.baf(block._data, 0, CInt(block._length))
@@ -261,6 +264,7 @@ Friend Partial Module ImageCopier
                 End If
                 Interlocked.Add(_bytesWritten, block._length)
             Catch ex As Exception
+                _incomplete = True
                 TraceLog.Log(ResourceStrings.GetString(258099819) & ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End Try
             ReleaseBlock(block)
@@ -271,6 +275,7 @@ Friend Partial Module ImageCopier
         _writerFinished.Reset()
         _readDone.Reset()
         _bytesWritten = 0
+        _incomplete = False
         _lastSpeedBytes = 0
         _lastSpeedTime = Now
         _state = CopyState.Running
@@ -327,7 +332,7 @@ Friend Partial Module ImageCopier
             TraceLog.WriteRecord(ResourceStrings.GetString(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             .SecondaryBuild.ctg()
             .PrimaryBuild.ctg()
-            If Not aborted Then
+            If Not aborted AndAlso Not _incomplete Then
                 For Each target As CopyTarget In _currentJob.Modules
                     target.bab()
                 Next
@@ -349,7 +354,9 @@ Friend Partial Module ImageCopier
                 WaitWhilePaused()
                 count = Math.Min(remaining, CLng(buffer.Length))
                 SyncLock _currentJob
-                    BlockIO.cqg(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1)
+                    If Not BlockIO.cqg(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1) Then
+                        _incomplete = True
+                    End If
                     For Each target As CopyTarget In _currentJob.Modules
                         target.baf(buffer, 0, CInt(count))
                     Next

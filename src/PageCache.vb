@@ -216,7 +216,7 @@ Friend NotInheritable Class PageCache
             NativeMethods.cai(_diskFile, pin.AddrOfPinnedObject(), PageSize, bytesRead, IntPtr.Zero)
             pin.Free()
         End SyncLock
-        Return False
+        Return True
     End Function
 
     Private Function GetPage(ByVal offset As Long) As Byte()
@@ -292,7 +292,9 @@ Friend NotInheritable Class PageCache
             ' Copies until the page boundary. For example, offset 1.5 MiB gives pageOffset 524288,
             ' so at most 524288 bytes come from this page.
             Dim current As Long = Math.Min(PageSize - pageOffset, CLng(count))
-            Array.Copy(GetPage(page), pageOffset, buffer, CLng(bufferOffset), current)
+            SyncLock _locks(CInt(page \ PageSize Mod LockCount))
+                Array.Copy(GetPage(page), pageOffset, buffer, CLng(bufferOffset), current)
+            End SyncLock
 
             offset += current
             bufferOffset = CInt(bufferOffset + current)

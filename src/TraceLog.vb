@@ -485,7 +485,7 @@ Friend Module TraceLog
             For Each s As String In lines
                 If (s.ToUpperInvariant().Contains("MODEL NAME") = True) Then
 
-                    Dim pos As Integer = s.IndexOf(" ")
+                    Dim pos As Integer = s.IndexOf(":")
                     If (pos >= 0) Then
                         machineIdOut = s.Remove(0, pos + 1).Trim()
                     End If
@@ -518,9 +518,9 @@ Friend Module TraceLog
         osName = ResourceStrings.GetString(258110115)
         Try
             If (System.Environment.Is64BitOperatingSystem = True) Then
-                osName = "Windows (amd64)"
+                osName = Platform.Current.ToString() & " (amd64)"
             Else
-                osName = "Windows (x86)"
+                osName = Platform.Current.ToString() & " (x86)"
             End If
 
         Catch ex As NotImplementedException
@@ -561,7 +561,7 @@ Friend Module TraceLog
             If (String.IsNullOrEmpty(networkInfo) = False) Then
 
                 ' Only log this information if it can be useful
-                Log("Detected a VPN connection.", networkInfo, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Log("Detected a VPN connection: {0}", networkInfo, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
 
         Catch

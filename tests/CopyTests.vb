@@ -14,6 +14,10 @@ Public Class CopyTests
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
         Assert.Equal(Md5(source), job.Modules(0).GetHash())
         Assert.Equal(0, job.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
+
+        ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576), TempPath("full.img"), SystemReport.LaunchMode.Direct, "/dev/full")
+        ImageCopier.CopyImage()
+        Assert.False(ImageCopier._currentJob.IsSecure)
     End Sub
 
     <Theory>
