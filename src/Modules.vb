@@ -322,6 +322,8 @@ Friend Partial Module ImageCopier
                 CopyToTargets()
             Catch ex As CopyAbortedException
                 aborted = True
+            Catch ex As IO.IOException
+                _incomplete = True
             End Try
         End If
         With _currentJob

@@ -15,9 +15,12 @@ Public Class CopyTests
         Assert.Equal(Md5(source), job.Modules(0).GetHash())
         Assert.Equal(0, job.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
 
-        ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576), TempPath("full.img"), SystemReport.LaunchMode.Direct, "/dev/full")
-        ImageCopier.CopyImage()
-        Assert.False(ImageCopier._currentJob.IsSecure)
+        For Each mode As SystemReport.LaunchMode In {SystemReport.LaunchMode.Direct, SystemReport.LaunchMode.Buffered}
+            ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576), TempPath("full.img"), mode, "/dev/full")
+            ImageCopier.CopyImage()
+            Assert.False(ImageCopier._currentJob.IsSecure)
+            ImageCopier._currentJob.Modules(0).Close()
+        Next
     End Sub
 
     <Theory>
