@@ -32,6 +32,7 @@ Friend NotInheritable Class CopyTarget
 
     Friend Sub baf(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer)
         _stream.Write(buffer, offset, count)
+        _stream.Flush()
         _md5.TransformBlock(buffer, offset, count, Nothing, 0)
     End Sub
 
@@ -45,10 +46,14 @@ Friend NotInheritable Class CopyTarget
     End Sub
 
     ''' <summary>
-    ''' Close the file, the hash unfinished, so that a later session can go on with it.
+    ''' Close the file, the hash unfinished, so that a later session can go on with it. A write that
+    ''' failed has left the session unfinished already, and failing again here changes nothing.
     ''' </summary>
     Friend Sub Close()
-        _stream.Close()
+        Try
+            _stream.Close()
+        Catch ex As IOException
+        End Try
     End Sub
 
     Friend Function GetName() As String

@@ -16,7 +16,7 @@ Public Class CopyTests
         Assert.Equal(0, job.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
 
         For Each mode As SystemReport.LaunchMode In {SystemReport.LaunchMode.Direct, SystemReport.LaunchMode.Buffered}
-            ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576), TempPath("full.img"), mode, "/dev/full")
+            ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576 + 700), TempPath("full.img"), mode, "/dev/full")
             ImageCopier.CopyImage()
             Assert.False(ImageCopier._currentJob.IsSecure)
             ImageCopier._currentJob.Modules(0).Close()
