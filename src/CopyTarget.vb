@@ -46,8 +46,8 @@ Friend NotInheritable Class CopyTarget
     End Sub
 
     ''' <summary>
-    ''' Close the file, the hash unfinished, so that a later session can go on with it. A write that
-    ''' failed has left the session unfinished already, and failing again here changes nothing.
+    ''' Close the file, the hash unfinished, so that a later session can go on with it. A close that
+    ''' fails after a failed write is let pass: that write has left the session unfinished already.
     ''' </summary>
     Friend Sub Close()
         Try
