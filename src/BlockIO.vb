@@ -9,7 +9,7 @@ Friend Module BlockIO
     ''' Read count bytes at offset into buffer at bufferOffset. A read that fails, comes up short or
     ''' takes longer than timeout milliseconds (0 or -1: no limit) answers False and leaves zeros there.
     ''' </summary>
-    Friend Function cqg(ByVal store As BlockStore, ByVal offset As Long, ByVal buffer As Byte(), ByVal count As Long, ByVal bufferOffset As Integer, ByVal timeout As Integer) As Boolean
+    Friend Function TryRead(ByVal store As BlockStore, ByVal offset As Long, ByVal buffer As Byte(), ByVal count As Long, ByVal bufferOffset As Integer, ByVal timeout As Integer) As Boolean
         Dim watch As Stopwatch = Stopwatch.StartNew()
         Dim done As Integer = 0
         Try
@@ -79,9 +79,9 @@ Friend Module BlockIO
         End Function
 
         ''' <summary>
-        ''' Write length bytes of data from bufferOffset at offset. The timeout reads as cqg's.
+        ''' Write length bytes of data from bufferOffset at offset. The timeout reads as TryRead's.
         ''' </summary>
-        Friend Function cta(ByVal offset As Long, ByVal data As Byte(), ByVal length As Long, ByVal bufferOffset As Integer, ByVal timeout As Integer) As Boolean
+        Friend Function TryWrite(ByVal offset As Long, ByVal data As Byte(), ByVal length As Long, ByVal bufferOffset As Integer, ByVal timeout As Integer) As Boolean
             Dim watch As Stopwatch = Stopwatch.StartNew()
             Try
                 SyncLock Me
@@ -94,24 +94,24 @@ Friend Module BlockIO
             Return timeout <= 0 OrElse watch.ElapsedMilliseconds <= timeout
         End Function
 
-        Friend Function ctc() As Long
+        Friend Function GetLength() As Long
             Return _length
         End Function
 
-        Friend Sub ctg()
+        Friend Sub Close()
             _stream.Close()
         End Sub
 
         ''' <summary>
         ''' MD5 of the whole content.
         ''' </summary>
-        Friend Function ctk() As Byte()
+        Friend Function ComputeMd5() As Byte()
             Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
                 Dim buffer As Byte() = New Byte(1048575) {}
                 Dim offset As Long = 0
                 While offset < _length
                     Dim count As Long = Math.Min(buffer.Length, _length - offset)
-                    cqg(Me, offset, buffer, count, 0, -1)
+                    TryRead(Me, offset, buffer, count, 0, -1)
                     md5.TransformBlock(buffer, 0, CInt(count), Nothing, 0)
                     offset += count
                 End While
@@ -120,7 +120,7 @@ Friend Module BlockIO
             End Using
         End Function
 
-        Friend Function GetVersionString() As String
+        Friend Function GetPath() As String
             Return _path
         End Function
 

@@ -73,7 +73,7 @@ Partial Public NotInheritable Class MainForm
         If File.Exists(sessionFile) Then
             job.Load(sessionFile)
             job.PrimaryBuild = New BlockStore(job.Release)
-            job.SecondaryBuild = New BlockStore(job.Build, job.PrimaryBuild.ctc())
+            job.SecondaryBuild = New BlockStore(job.Build, job.PrimaryBuild.GetLength())
             If job.IsSecure Then
                 ReportTextBox.Text = job.BuildReport()
                 job.Modules.ForEach(Sub(target) target.Close())
@@ -81,11 +81,11 @@ Partial Public NotInheritable Class MainForm
             End If
         Else
             job.PrimaryBuild = New BlockStore(SourceTextBox.Text)
-            job.SecondaryBuild = New BlockStore(ImageTextBox.Text, job.PrimaryBuild.ctc())
+            job.SecondaryBuild = New BlockStore(ImageTextBox.Text, job.PrimaryBuild.GetLength())
             For index As Integer = 0 To 3
                 job.Partitions(index) = New PartitionInfo()
             Next
-            job.Partitions(SystemReport.RunState.FastPass).bfl(0, job.PrimaryBuild.ctc())
+            job.Partitions(SystemReport.RunState.FastPass).bfl(0, job.PrimaryBuild.GetLength())
             job.State = SystemReport.RunState.FastPass
             job.Mode = If(BufferedCheckBox.Checked, SystemReport.LaunchMode.Buffered, SystemReport.LaunchMode.Direct)
             For Each item As ListViewItem In TargetListView.Items

@@ -254,7 +254,7 @@ Friend Partial Module ImageCopier
                 block = _writeQueue.Dequeue()
             End SyncLock
             Try
-                If Not _currentJob.SecondaryBuild.cta(block._offset, block._data, block._length, 0, -1) Then
+                If Not _currentJob.SecondaryBuild.TryWrite(block._offset, block._data, block._length, 0, -1) Then
                     _incomplete = True
                 End If
                 If _currentJob.Mode = SystemReport.LaunchMode.Direct Then
@@ -328,12 +328,12 @@ Friend Partial Module ImageCopier
         End If
         With _currentJob
             Dim hash As Byte() = Nothing
-            hash = .PrimaryBuild.ctk()
+            hash = .PrimaryBuild.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099827), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            hash = .SecondaryBuild.ctk()
+            hash = .SecondaryBuild.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            .SecondaryBuild.ctg()
-            .PrimaryBuild.ctg()
+            .SecondaryBuild.Close()
+            .PrimaryBuild.Close()
             If Not aborted AndAlso Not _incomplete Then
                 For Each target As CopyTarget In _currentJob.Modules
                     target.bab()
@@ -347,7 +347,7 @@ Friend Partial Module ImageCopier
     Private Sub CopyToTargets()
         With _currentJob
             _lastSpeedBytes = .TotalBytes
-            Dim remaining As Long = .PrimaryBuild.ctc() - .TotalBytes
+            Dim remaining As Long = .PrimaryBuild.GetLength() - .TotalBytes
             _lastSpeedTime = Now
             Dim buffer As Byte() = New Byte(2097151) {}
             Dim count As Long
@@ -356,7 +356,7 @@ Friend Partial Module ImageCopier
                 WaitWhilePaused()
                 count = Math.Min(remaining, CLng(buffer.Length))
                 SyncLock _currentJob
-                    If Not BlockIO.cqg(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1) Then
+                    If Not BlockIO.TryRead(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1) Then
                         _incomplete = True
                     End If
                     For Each target As CopyTarget In _currentJob.Modules
@@ -412,7 +412,7 @@ Friend Partial Module ImageCopier
         SyncLock _currentJob
             With _currentJob
                 If phase = SystemReport.RunState.FastPass Then
-                    TimingCounters.Totals(phase) = .PrimaryBuild.ctc()
+                    TimingCounters.Totals(phase) = .PrimaryBuild.GetLength()
                 Else
                     TimingCounters.Totals(phase) = .Partitions(phase).GetTotalSize()
                 End If
@@ -455,7 +455,7 @@ Friend Partial Module ImageCopier
                     block._offset = offset
                     block._length = chunk
                     For attempt = 0 To CInt(attempts - 1)
-                        success = BlockIO.cqg(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
+                        success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
                         If success Then
                             Exit For
                         End If
@@ -514,7 +514,7 @@ Friend Partial Module ImageCopier
                     block = GetBlock()
                     block._offset = offset
                     block._length = chunk
-                    success = BlockIO.cqg(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
+                    success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
                     If Not success Then
                         If chunkSize > retryChunkSize Then
                             slowZoneEnd = offset + chunk
@@ -522,7 +522,7 @@ Friend Partial Module ImageCopier
                         chunk = Math.Min(retryChunkSize, remaining)
                         block._length = chunk
                         For attempt = 0 To CInt(retries - 1)
-                            success = BlockIO.cqg(.PrimaryBuild, offset, block._data, chunk, 0, retryTimeout)
+                            success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, retryTimeout)
                             TraceLog.WriteRecord(ResourceStrings.GetString(258099952), offset, chunk, timeout, success, attempt, Nothing, Nothing, Nothing, Nothing, Nothing)
                             If success Then
                                 Exit For

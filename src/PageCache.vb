@@ -55,11 +55,11 @@ Friend NotInheritable Class PageCache
     End Function
 
     Friend Sub FlushStore()
-        _store.ctg()
+        _store.Close()
     End Sub
 
     Friend Function GetStoreLength() As Long
-        Return _store.ctc()
+        Return _store.GetLength()
     End Function
 
     ''' <summary>
@@ -82,7 +82,7 @@ Friend NotInheritable Class PageCache
             ' The whole block is tried first. Otherwise it is written up to the next 512-byte
             ' boundary, then one sector at a time. For example, offset 1000 and count 1200 give
             ' chunks of 24, 512, 512 and 152 bytes.
-            If _store.cta(offset, buffer, count, bufferOffset, -1) Then
+            If _store.TryWrite(offset, buffer, count, bufferOffset, -1) Then
                 Exit Sub
             End If
             While count > 0
@@ -92,7 +92,7 @@ Friend NotInheritable Class PageCache
                 Else ' sector aligned
                     current = Math.Min(count, 512)
                 End If
-                _store.cta(offset, buffer, current, bufferOffset, 0)    ' write sector 
+                _store.TryWrite(offset, buffer, current, bufferOffset, 0)    ' write sector 
                 offset += current
                 bufferOffset = CInt(bufferOffset + current)
                 count = CInt(count - current)
@@ -125,9 +125,9 @@ Friend NotInheritable Class PageCache
 
         SyncLock _storeLock
             ' If the device shows bad sector behaviour, read sector by sector
-            If Not BlockIO.cqg(_store, offset, page, current, 0, -1) Then
+            If Not BlockIO.TryRead(_store, offset, page, current, 0, -1) Then
                 For position = 0 To current - 1 Step 512
-                    BlockIO.cqg(_store, offset + position, page, 512L, CInt(position), -1)
+                    BlockIO.TryRead(_store, offset + position, page, 512L, CInt(position), -1)
                 Next
             End If
         End SyncLock
@@ -359,7 +359,7 @@ Friend NotInheritable Class PageCache
         Dim buffer() As Byte
         Dim speed As Double
 
-        Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), _store.GetVersionString()), owner)
+        Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), _store.GetPath()), owner)
             buffer = New Byte(PageSize - 1) {}
             Dim started As DateTime = Now
             elapsed = 0
@@ -369,12 +369,12 @@ Friend NotInheritable Class PageCache
                 ' Read positions are rounded down to 512 bytes and stay at least one page before
                 ' the end.
                 Dim position As Long = ImageHelpers.RoundDownToMultiple(AppIcons.bdl(0L, GetStoreLength() - PageSize), 512L)
-                BlockIO.cqg(_store, position, buffer, buffer.Length, 0, 0)
+                BlockIO.TryRead(_store, position, buffer, buffer.Length, 0, 0)
                 elapsed = Now.Subtract(started).TotalSeconds
             Loop While elapsed < 10
             progress.Close()
             speed = 1048576L * reads / elapsed
-            TraceLog.Log(ResourceStrings.GetString(258099301), _store.GetVersionString(), ImageHelpers.FormatBytes(CLng(speed)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.Log(ResourceStrings.GetString(258099301), _store.GetPath(), ImageHelpers.FormatBytes(CLng(speed)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return speed
         End Using
     End Function

@@ -45,8 +45,8 @@ Partial Friend NotInheritable Class SystemReport
             writer.WriteElementString(ResourceStrings.GetString(258082905), CStr(IsSecure))
             writer.WriteElementString(ResourceStrings.GetString(258083266), CStr(CInt(State)))
             writer.WriteElementString(ResourceStrings.GetString(258083287), CStr(CInt(Mode)))
-            writer.WriteElementString(ResourceStrings.GetString(258083308), PrimaryBuild.GetVersionString())
-            writer.WriteElementString(ResourceStrings.GetString(258083327), SecondaryBuild.GetVersionString())
+            writer.WriteElementString(ResourceStrings.GetString(258083308), PrimaryBuild.GetPath())
+            writer.WriteElementString(ResourceStrings.GetString(258083327), SecondaryBuild.GetPath())
             writer.WriteElementString(ResourceStrings.GetString(258083314), CStr(CInt(Protection)))
             writer.WriteElementString(ResourceStrings.GetString(258082847), Model)
 

@@ -22,11 +22,11 @@ Friend Module Helpers
     Friend Function NewJob(ByVal source As String, ByVal image As String, ByVal mode As SystemReport.LaunchMode, ByVal ParamArray targets As String()) As SystemReport
         Dim job As New SystemReport()
         job.PrimaryBuild = New BlockStore(source)
-        job.SecondaryBuild = New BlockStore(image, job.PrimaryBuild.ctc())
+        job.SecondaryBuild = New BlockStore(image, job.PrimaryBuild.GetLength())
         For index As Integer = 0 To 3
             job.Partitions(index) = New PartitionInfo()
         Next
-        job.Partitions(0).bfl(0, job.PrimaryBuild.ctc())
+        job.Partitions(0).bfl(0, job.PrimaryBuild.GetLength())
         job.State = SystemReport.RunState.FastPass
         job.Mode = mode
         For Each target As String In targets
