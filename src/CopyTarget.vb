@@ -30,7 +30,7 @@ Friend NotInheritable Class CopyTarget
         _stream = New FileStream(path, FileMode.Append, FileAccess.Write)
     End Sub
 
-    Friend Sub baf(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer)
+    Friend Sub Write(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer)
         _stream.Write(buffer, offset, count)
         _stream.Flush()
         _md5.TransformBlock(buffer, offset, count, Nothing, 0)
@@ -39,7 +39,7 @@ Friend NotInheritable Class CopyTarget
     ''' <summary>
     ''' Finish the hash and close the file.
     ''' </summary>
-    Friend Sub bab()
+    Friend Sub Finish()
         _md5.TransformFinalBlock(New Byte() {}, 0, 0)
         _hash = _md5.Hash
         _stream.Close()

@@ -259,7 +259,7 @@ Friend Partial Module ImageCopier
                 End If
                 If _currentJob.Mode = SystemReport.LaunchMode.Direct Then
                     For Each target As CopyTarget In _currentJob.Modules
-                        target.baf(block._data, 0, CInt(block._length))
+                        target.Write(block._data, 0, CInt(block._length))
                     Next
                 End If
                 Interlocked.Add(_bytesWritten, block._length)
@@ -336,7 +336,7 @@ Friend Partial Module ImageCopier
             .PrimaryBuild.Close()
             If Not aborted AndAlso Not _incomplete Then
                 For Each target As CopyTarget In _currentJob.Modules
-                    target.bab()
+                    target.Finish()
                 Next
                 .IsSecure = True
             End If
@@ -360,7 +360,7 @@ Friend Partial Module ImageCopier
                         _incomplete = True
                     End If
                     For Each target As CopyTarget In _currentJob.Modules
-                        target.baf(buffer, 0, CInt(count))
+                        target.Write(buffer, 0, CInt(count))
                     Next
                     remaining -= count
                     .TotalBytes += count

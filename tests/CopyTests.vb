@@ -60,8 +60,8 @@ Public Class CopyTests
         job.Partitions(3).bfl(3072, 512)
         job.State = SystemReport.RunState.RetryPass
         job.TotalBytes = 2048
-        job.Modules(0).baf(New Byte() {1, 2, 3}, 0, 3)
-        job.Modules(0).bab()
+        job.Modules(0).Write(New Byte() {1, 2, 3}, 0, 3)
+        job.Modules(0).Finish()
         job.Save(image & ".xml")
 
         Dim loaded As New SystemReport()
@@ -86,8 +86,8 @@ Public Class CopyTests
         Dim file As String = TempPath("resume.copy")
         IO.File.WriteAllBytes(file, New Byte() {1, 2})
         Dim target As New CopyTarget(file, Nothing)
-        target.baf(New Byte() {3}, 0, 1)
-        target.bab()
+        target.Write(New Byte() {3}, 0, 1)
+        target.Finish()
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(file))
         Assert.Equal(Md5(file), target.GetHash())
     End Sub
