@@ -85,7 +85,7 @@ Partial Public NotInheritable Class MainForm
             For index As Integer = 0 To 3
                 job.Partitions(index) = New PartitionInfo()
             Next
-            job.Partitions(SystemReport.RunState.FastPass).bfl(0, job.PrimaryBuild.GetLength())
+            job.Partitions(SystemReport.RunState.FastPass).AddRange(0, job.PrimaryBuild.GetLength())
             job.State = SystemReport.RunState.FastPass
             job.Mode = If(BufferedCheckBox.Checked, SystemReport.LaunchMode.Buffered, SystemReport.LaunchMode.Direct)
             For Each item As ListViewItem In TargetListView.Items

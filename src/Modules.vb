@@ -462,9 +462,9 @@ Friend Partial Module ImageCopier
                     Next
                     EnqueueBlock(block)
                     SyncLock _currentJob
-                        .Partitions(.State).bfn(offset, chunk)
+                        .Partitions(.State).RemoveRange(offset, chunk)
                         If Not success Then
-                            .Partitions(.State + 1).bfl(offset, chunk)
+                            .Partitions(.State + 1).AddRange(offset, chunk)
                             TimingCounters.Totals(.State + 1) = .Partitions(.State + 1).GetTotalSize()
                         End If
                     End SyncLock
@@ -531,9 +531,9 @@ Friend Partial Module ImageCopier
                     End If
                     EnqueueBlock(block)
                     SyncLock _currentJob
-                        .Partitions(.State).bfn(offset, chunk)
+                        .Partitions(.State).RemoveRange(offset, chunk)
                         If Not success Then
-                            .Partitions(3).bfl(offset, chunk)
+                            .Partitions(3).AddRange(offset, chunk)
                             TimingCounters.Totals(3) = .Partitions(3).GetTotalSize()
                         End If
                     End SyncLock

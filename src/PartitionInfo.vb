@@ -9,7 +9,7 @@ Friend NotInheritable Class PartitionInfo
     ''' <summary>
     ''' Add a range, merging it with the ranges it touches.
     ''' </summary>
-    Friend Sub bfl(ByVal offset As Long, ByVal length As Long)
+    Friend Sub AddRange(ByVal offset As Long, ByVal length As Long)
         Dim [end] As Long = offset + length
         Dim index As Integer = 0
         While index < _ranges.Count AndAlso _ranges(index).GetOffset() + _ranges(index).GetLength() < offset
@@ -26,7 +26,7 @@ Friend NotInheritable Class PartitionInfo
     ''' <summary>
     ''' Remove a range, splitting a range that holds it.
     ''' </summary>
-    Friend Sub bfn(ByVal offset As Long, ByVal length As Long)
+    Friend Sub RemoveRange(ByVal offset As Long, ByVal length As Long)
         Dim [end] As Long = offset + length
         For index As Integer = _ranges.Count - 1 To 0 Step -1
             Dim range As ByteRange = _ranges(index)
@@ -65,7 +65,7 @@ Friend NotInheritable Class PartitionInfo
     Friend Sub ReadXml(ByVal node As XmlNode)
         For Each pair As String In node.InnerText.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Dim values As String() = pair.Split(","c)
-            bfl(CLng(values(0)), CLng(values(1)))
+            AddRange(CLng(values(0)), CLng(values(1)))
         Next
     End Sub
 End Class

@@ -55,9 +55,9 @@ Public Class CopyTests
         Dim source As String = RandomFile("session.src", 4096)
         Dim image As String = TempPath("session.img")
         Dim job As SystemReport = NewJob(source, image, SystemReport.LaunchMode.Buffered, TempPath("session.copy"))
-        job.Partitions(0).bfn(0, 512)
-        job.Partitions(1).bfl(512, 1024)
-        job.Partitions(3).bfl(3072, 512)
+        job.Partitions(0).RemoveRange(0, 512)
+        job.Partitions(1).AddRange(512, 1024)
+        job.Partitions(3).AddRange(3072, 512)
         job.State = SystemReport.RunState.RetryPass
         job.TotalBytes = 2048
         job.Modules(0).Write(New Byte() {1, 2, 3}, 0, 3)
@@ -95,24 +95,24 @@ Public Class CopyTests
     <Fact>
     Public Sub PartitionInfoMergesAndSplits()
         Dim partition As New PartitionInfo()
-        partition.bfl(100, 50)
-        partition.bfl(200, 50)
-        partition.bfl(150, 50)
+        partition.AddRange(100, 50)
+        partition.AddRange(200, 50)
+        partition.AddRange(150, 50)
         Assert.Equal(1, partition.GetRangeCount())
         Assert.Equal(150L, partition.GetTotalSize())
 
-        partition.bfn(120, 10)
+        partition.RemoveRange(120, 10)
         Dim ranges As List(Of ByteRange) = partition.GetRanges()
         Assert.Equal({100L, 130L}, ranges.Select(Function(range) range.GetOffset()))
         Assert.Equal({20L, 120L}, ranges.Select(Function(range) range.GetLength()))
 
-        partition.bfn(90, 45)
-        partition.bfn(240, 100)
+        partition.RemoveRange(90, 45)
+        partition.RemoveRange(240, 100)
         Assert.Equal(1, partition.GetRangeCount())
         Assert.Equal(135L, partition.GetRanges()(0).GetOffset())
         Assert.Equal(105L, partition.GetTotalSize())
 
-        partition.bfl(50, 10)
+        partition.AddRange(50, 10)
         Assert.Equal(50L, partition.GetRanges()(0).GetOffset())
         Assert.Equal(2, ranges.Count)
     End Sub

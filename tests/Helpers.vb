@@ -26,7 +26,7 @@ Friend Module Helpers
         For index As Integer = 0 To 3
             job.Partitions(index) = New PartitionInfo()
         Next
-        job.Partitions(0).bfl(0, job.PrimaryBuild.GetLength())
+        job.Partitions(0).AddRange(0, job.PrimaryBuild.GetLength())
         job.State = SystemReport.RunState.FastPass
         job.Mode = mode
         For Each target As String In targets
