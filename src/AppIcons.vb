@@ -18,23 +18,23 @@ Friend Module AppIcons
     ''' <summary>
     ''' The folder with one trailing directory separator.
     ''' </summary>
-    Friend Function bea(ByVal folder As String) As String
+    Friend Function WithTrailingSeparator(ByVal folder As String) As String
         Return folder.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
     End Function
 
     ''' <summary>
     ''' Free bytes on the folder's drive.
     ''' </summary>
-    Friend Function bci(ByVal folder As String) As Long
+    Friend Function GetFreeSpace(ByVal folder As String) As Long
         Return New DriveInfo(Path.GetPathRoot(folder)).AvailableFreeSpace
     End Function
 
     ''' <summary>
     ''' Show a progress dialog with text, owned by owner and not modal. The caller closes it.
     ''' </summary>
-    Friend Function bdv(ByVal text As String, ByVal owner As Form) As Form
+    Friend Function ShowProgress(ByVal text As String, ByVal owner As Form) As Form
         Dim dialog As New ProgressDialog()
-        dialog.InfoPanel.byd(text)
+        dialog.InfoPanel.SetText(text)
         dialog.Show(owner)
         Return dialog
     End Function
@@ -42,14 +42,14 @@ Friend Module AppIcons
     ''' <summary>
     ''' A random number in [0, max).
     ''' </summary>
-    Friend Function bdl(ByVal max As Long) As Long
-        Return bdl(0L, max)
+    Friend Function RandomLong(ByVal max As Long) As Long
+        Return RandomLong(0L, max)
     End Function
 
     ''' <summary>
     ''' A random number in [min, max).
     ''' </summary>
-    Friend Function bdl(ByVal min As Long, ByVal max As Long) As Long
+    Friend Function RandomLong(ByVal min As Long, ByVal max As Long) As Long
         SyncLock _random
             Return min + CLng(Math.Floor(_random.NextDouble() * (max - min)))
         End SyncLock

@@ -123,7 +123,7 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     Private Sub ProgressTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles ProgressTimer.Tick
-        Progress.InfoPanel.byd(ImageCopier._currentJob.DescribeModules() & Environment.NewLine & ImageHelpers.GetStatusText())
+        Progress.InfoPanel.SetText(ImageCopier._currentJob.DescribeModules() & Environment.NewLine & ImageHelpers.GetStatusText())
         If ImageCopier._state = ImageCopier.CopyState.Finished Then
             ProgressTimer.Stop()
             Progress.InfoPanel.Progress = 100

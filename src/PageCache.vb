@@ -139,7 +139,7 @@ Friend NotInheritable Class PageCache
         End If
         If Settings.DiskDirectory IsNot Nothing Then
             ' A random file name gives each session a new overflow file.
-            Dim fileName As String = AppIcons.bea(Settings.DiskDirectory) & Path.GetRandomFileName()
+            Dim fileName As String = AppIcons.WithTrailingSeparator(Settings.DiskDirectory) & Path.GetRandomFileName()
             _diskFile = NativeMethods.bzw(fileName, &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
         End If
     End Sub
@@ -314,17 +314,17 @@ Friend NotInheritable Class PageCache
         Dim elapsed, speed As Double
         Dim started As DateTime = Now
 
-        ' Returns 0 when AppIcons.bci(folder) is below 20 GiB (21474836480 bytes).
-        If AppIcons.bci(folder) < 21474836480L Then
+        ' Returns 0 when AppIcons.GetFreeSpace(folder) is below 20 GiB (21474836480 bytes).
+        If AppIcons.GetFreeSpace(folder) < 21474836480L Then
             Return 0
         End If
-        handle = NativeMethods.bzw(AppIcons.bea(folder) & Path.GetRandomFileName(), &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
+        handle = NativeMethods.bzw(AppIcons.WithTrailingSeparator(folder) & Path.GetRandomFileName(), &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
         If handle = NativeMethods.bzu Then
             Return 0
         End If
         buffer = Marshal.AllocHGlobal(PageSize)
         Try
-            Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), Path.GetPathRoot(folder)), owner)
+            Using progress As Form = AppIcons.ShowProgress(String.Format(ResourceStrings.GetString(258099243), Path.GetPathRoot(folder)), owner)
                 Trace.Assert(True)
                 ' 2049 one-megabyte pages are written first so the file has data to read back.
                 For i = 0 To 2048
@@ -333,7 +333,7 @@ Friend NotInheritable Class PageCache
                 Dim timer As DateTime = Now
                 reads = 0
                 Do
-                    Dim position As Long = AppIcons.bdl(2048L) * PageSize
+                    Dim position As Long = AppIcons.RandomLong(2048L) * PageSize
                     reads += 1
                     NativeMethods.caf(handle, position, newPosition, 0)
                     NativeMethods.cai(handle, buffer, PageSize, written, IntPtr.Zero)
@@ -359,7 +359,7 @@ Friend NotInheritable Class PageCache
         Dim buffer() As Byte
         Dim speed As Double
 
-        Using progress As Form = AppIcons.bdv(String.Format(ResourceStrings.GetString(258099243), _store.GetPath()), owner)
+        Using progress As Form = AppIcons.ShowProgress(String.Format(ResourceStrings.GetString(258099243), _store.GetPath()), owner)
             buffer = New Byte(PageSize - 1) {}
             Dim started As DateTime = Now
             elapsed = 0
@@ -368,7 +368,7 @@ Friend NotInheritable Class PageCache
                 reads += 1
                 ' Read positions are rounded down to 512 bytes and stay at least one page before
                 ' the end.
-                Dim position As Long = ImageHelpers.RoundDownToMultiple(AppIcons.bdl(0L, GetStoreLength() - PageSize), 512L)
+                Dim position As Long = ImageHelpers.RoundDownToMultiple(AppIcons.RandomLong(0L, GetStoreLength() - PageSize), 512L)
                 BlockIO.TryRead(_store, position, buffer, buffer.Length, 0, 0)
                 elapsed = Now.Subtract(started).TotalSeconds
             Loop While elapsed < 10

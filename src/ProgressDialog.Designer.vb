@@ -62,7 +62,7 @@ Partial Public NotInheritable Class ProgressDialog
         'InfoPanel
         '
         Me.InfoPanel.Dock = System.Windows.Forms.DockStyle.Top
-        Me.InfoPanel.byd(String.Empty)
+        Me.InfoPanel.SetText(String.Empty)
         Me.InfoPanel.Location = New System.Drawing.Point(0, 0)
         Me.InfoPanel.Name = ResourceStrings.GetString(258102526)
         Me.InfoPanel.Size = New System.Drawing.Size(435, 66)

@@ -14,7 +14,7 @@ Friend NotInheritable Class ProgressPanel
         Controls.Add(_bar)
     End Sub
 
-    Friend Sub byd(ByVal text As String)
+    Friend Sub SetText(ByVal text As String)
         _label.Text = text
     End Sub
 
