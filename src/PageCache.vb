@@ -18,8 +18,8 @@ Friend NotInheritable Class PageCache
     ''' The default is a quarter of physical memory in megabytes, with a minimum of 64. For example,
     ''' 16 GiB / 4 MiB gives 4096 MB.
     ''' </summary>
-    Friend Settings As CacheSettings = New CacheSettings() With {.MemoryMegabytes = Math.Max(64L, CLng(ComputerInfoHelper.GetComputer().Info.TotalPhysicalMemory) \ 4194304L)}
-    Private _diskFile As IntPtr = NativeMethods.bzu
+    Friend Settings As CacheSettings = New CacheSettings() With {.MemoryMegabytes = Math.Max(64L, CLng(My.Computer.Info.TotalPhysicalMemory) \ 4194304L)}
+    Private _diskFile As IntPtr = NativeMethods.InvalidHandleValue
     Private ReadOnly _diskLock As New ImageHelpers.EmptyState
     Private _nextDiskOffset As Long = 0
     Private ReadOnly _diskIndex As New Dictionary(Of Long, LinkedListNode(Of DiskPage))
@@ -140,7 +140,7 @@ Friend NotInheritable Class PageCache
         If Settings.DiskDirectory IsNot Nothing Then
             ' A random file name gives each session a new overflow file.
             Dim fileName As String = AppIcons.WithTrailingSeparator(Settings.DiskDirectory) & Path.GetRandomFileName()
-            _diskFile = NativeMethods.bzw(fileName, &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
+            _diskFile = NativeMethods.CreateFile(fileName, &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
         End If
     End Sub
 
@@ -150,7 +150,7 @@ Friend NotInheritable Class PageCache
         Dim newPosition As Long
         Dim written As Integer
 
-        If _diskFile = NativeMethods.bzu Then
+        If _diskFile = NativeMethods.InvalidHandleValue Then
             Exit Sub
         End If
         If Platform.Current <> 0 Then
@@ -178,11 +178,11 @@ Friend NotInheritable Class PageCache
             End If
             Trace.Assert(diskOffset >= 0)
             entry = New DiskPage With {.DiskOffset = diskOffset, .PageKey = pageKey}
-            NativeMethods.caf(_diskFile, diskOffset, newPosition, 0)
+            NativeMethods.SetFilePointerEx(_diskFile, diskOffset, newPosition, 0)
             ' The array is pinned so the GC cannot move it during the native call. The pin is
             ' released right after.
             Dim pin As GCHandle = GCHandle.Alloc(page, GCHandleType.Pinned)
-            NativeMethods.caj(_diskFile, pin.AddrOfPinnedObject(), PageSize, written, IntPtr.Zero)
+            NativeMethods.WriteFile(_diskFile, pin.AddrOfPinnedObject(), PageSize, written, IntPtr.Zero)
             pin.Free()
             node = New LinkedListNode(Of DiskPage)(entry)
             _diskPages.AddLast(node)
@@ -191,7 +191,7 @@ Friend NotInheritable Class PageCache
     End Sub
 
     Private Function LoadPageFromDisk(ByVal pageKey As Long, ByVal page() As Byte) As Boolean
-        If _diskFile = NativeMethods.bzu Then
+        If _diskFile = NativeMethods.InvalidHandleValue Then
             Return False
         End If
         If Platform.Current <> 0 Then
@@ -211,9 +211,9 @@ Friend NotInheritable Class PageCache
             Dim diskOffset As Long = node.Value.DiskOffset
             Dim bytesRead As Integer = 0
             newPosition = 0
-            NativeMethods.caf(_diskFile, diskOffset, newPosition, 0)
+            NativeMethods.SetFilePointerEx(_diskFile, diskOffset, newPosition, 0)
             Dim pin As GCHandle = GCHandle.Alloc(page, GCHandleType.Pinned)
-            NativeMethods.cai(_diskFile, pin.AddrOfPinnedObject(), PageSize, bytesRead, IntPtr.Zero)
+            NativeMethods.ReadFile(_diskFile, pin.AddrOfPinnedObject(), PageSize, bytesRead, IntPtr.Zero)
             pin.Free()
         End SyncLock
         Return True
@@ -318,8 +318,8 @@ Friend NotInheritable Class PageCache
         If AppIcons.GetFreeSpace(folder) < 21474836480L Then
             Return 0
         End If
-        handle = NativeMethods.bzw(AppIcons.WithTrailingSeparator(folder) & Path.GetRandomFileName(), &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
-        If handle = NativeMethods.bzu Then
+        handle = NativeMethods.CreateFile(AppIcons.WithTrailingSeparator(folder) & Path.GetRandomFileName(), &H10000000UI, 1UI, IntPtr.Zero, 1UI, &H24000000UI, IntPtr.Zero)
+        If handle = NativeMethods.InvalidHandleValue Then
             Return 0
         End If
         buffer = Marshal.AllocHGlobal(PageSize)
@@ -328,15 +328,15 @@ Friend NotInheritable Class PageCache
                 Trace.Assert(True)
                 ' 2049 one-megabyte pages are written first so the file has data to read back.
                 For i = 0 To 2048
-                    NativeMethods.caj(handle, buffer, PageSize, written, IntPtr.Zero)
+                    NativeMethods.WriteFile(handle, buffer, PageSize, written, IntPtr.Zero)
                 Next
                 Dim timer As DateTime = Now
                 reads = 0
                 Do
                     Dim position As Long = AppIcons.RandomLong(2048L) * PageSize
                     reads += 1
-                    NativeMethods.caf(handle, position, newPosition, 0)
-                    NativeMethods.cai(handle, buffer, PageSize, written, IntPtr.Zero)
+                    NativeMethods.SetFilePointerEx(handle, position, newPosition, 0)
+                    NativeMethods.ReadFile(handle, buffer, PageSize, written, IntPtr.Zero)
                     elapsed = Now.Subtract(timer).TotalSeconds
                 Loop While elapsed < 10
                 progress.Close()
@@ -348,7 +348,7 @@ Friend NotInheritable Class PageCache
         Finally
             ' Runs even when the measurement throws, so the handle and native buffer are always
             ' released.
-            NativeMethods.bzz(handle)
+            NativeMethods.CloseHandle(handle)
             Marshal.FreeHGlobal(buffer)
         End Try
     End Function

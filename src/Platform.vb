@@ -21,44 +21,35 @@ Friend NotInheritable Class Platform
 
     Friend NotInheritable Class Memory
         Friend Shared Function GetTotalBytes() As Long
-            Return CLng(ComputerInfoHelper.GetComputer().Info.TotalPhysicalMemory)
+            Return CLng(My.Computer.Info.TotalPhysicalMemory)
         End Function
     End Class
 
 End Class
 
-Friend Module ComputerInfoHelper
-    Friend Function GetComputer() As My.MyComputer
-        Return My.Computer
-    End Function
-End Module
-
 ''' <summary>
 ''' kernel32 calls for the page cache's overflow file on Windows.
 ''' </summary>
 Friend NotInheritable Class NativeMethods
-    ''' <summary>
-    ''' INVALID_HANDLE_VALUE
-    ''' </summary>
-    Friend Shared ReadOnly bzu As New IntPtr(-1)
+    Friend Shared ReadOnly InvalidHandleValue As New IntPtr(-1)
 
     <DllImport("kernel32", EntryPoint:="CreateFileW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Shared Function bzw(ByVal fileName As String, ByVal desiredAccess As UInteger, ByVal shareMode As UInteger, ByVal securityAttributes As IntPtr, ByVal creationDisposition As UInteger, ByVal flagsAndAttributes As UInteger, ByVal templateFile As IntPtr) As IntPtr
+    Friend Shared Function CreateFile(ByVal fileName As String, ByVal desiredAccess As UInteger, ByVal shareMode As UInteger, ByVal securityAttributes As IntPtr, ByVal creationDisposition As UInteger, ByVal flagsAndAttributes As UInteger, ByVal templateFile As IntPtr) As IntPtr
     End Function
 
     <DllImport("kernel32", EntryPoint:="SetFilePointerEx", SetLastError:=True)>
-    Friend Shared Function caf(ByVal file As IntPtr, ByVal distance As Long, ByRef newPosition As Long, ByVal moveMethod As UInteger) As Boolean
+    Friend Shared Function SetFilePointerEx(ByVal file As IntPtr, ByVal distance As Long, ByRef newPosition As Long, ByVal moveMethod As UInteger) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="ReadFile", SetLastError:=True)>
-    Friend Shared Function cai(ByVal file As IntPtr, ByVal buffer As IntPtr, ByVal count As UInteger, ByRef read As UInteger, ByVal overlapped As IntPtr) As Boolean
+    Friend Shared Function ReadFile(ByVal file As IntPtr, ByVal buffer As IntPtr, ByVal count As UInteger, ByRef read As UInteger, ByVal overlapped As IntPtr) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="WriteFile", SetLastError:=True)>
-    Friend Shared Function caj(ByVal file As IntPtr, ByVal buffer As IntPtr, ByVal count As UInteger, ByRef written As UInteger, ByVal overlapped As IntPtr) As Boolean
+    Friend Shared Function WriteFile(ByVal file As IntPtr, ByVal buffer As IntPtr, ByVal count As UInteger, ByRef written As UInteger, ByVal overlapped As IntPtr) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="CloseHandle", SetLastError:=True)>
-    Friend Shared Function bzz(ByVal handle As IntPtr) As Boolean
+    Friend Shared Function CloseHandle(ByVal handle As IntPtr) As Boolean
     End Function
 End Class

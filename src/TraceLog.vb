@@ -393,7 +393,7 @@ Friend Module TraceLog
 
         ' Get the OS full name
         Try
-            osNameOut = ComputerInfoHelper.GetComputer().Info.OSFullName
+            osNameOut = My.Computer.Info.OSFullName
         Catch
             ' Ignore errors
         End Try
