@@ -504,8 +504,8 @@ Friend Partial Module ImageCopier
                         chunkSize = .Samples(.State)
                         retries = .ItemCount
                         timeout = .Indexes(.State)
-                        retryChunkSize = .Samples(2)
-                        retryTimeout = .Indexes(2)
+                        retryChunkSize = .Samples(SystemReport.RunState.RetryPass)
+                        retryTimeout = .Indexes(SystemReport.RunState.RetryPass)
                     End SyncLock
                     If offset < slowZoneEnd Then
                         chunkSize = retryChunkSize
@@ -533,8 +533,8 @@ Friend Partial Module ImageCopier
                     SyncLock _currentJob
                         .Partitions(.State).RemoveRange(offset, chunk)
                         If Not success Then
-                            .Partitions(3).AddRange(offset, chunk)
-                            TimingCounters.Totals(3) = .Partitions(3).GetTotalSize()
+                            .Partitions(SystemReport.RunState.Unreadable).AddRange(offset, chunk)
+                            TimingCounters.Totals(SystemReport.RunState.Unreadable) = .Partitions(SystemReport.RunState.Unreadable).GetTotalSize()
                         End If
                     End SyncLock
                     remaining -= chunk

@@ -51,7 +51,7 @@ Friend NotInheritable Class PageCache
     Private Function GetMaxPages() As Integer
         ' Limit per bucket. For example, 4096 MB / 1 MiB / 32 gives 128 pages, and 64 MB gives 2
         ' pages.
-        Return CInt(Settings.GetMemoryBytes() \ 1048576L \ LockCount) ' pages per cache
+        Return CInt(Settings.GetMemoryBytes() \ PageSize \ LockCount) ' pages per cache
     End Function
 
     Friend Sub FlushStore()
@@ -104,7 +104,7 @@ Friend NotInheritable Class PageCache
     ''' Check if a page is cached.
     ''' </summary>
     Friend Function ContainsPage(ByVal offset As Long) As Boolean
-        Dim page As Long = ImageHelpers.RoundDownToMultiple(offset, CLng(PageSize))
+        Dim page As Long = ImageHelpers.RoundDownToMultiple(offset, PageSize)
         ' Pages rotate through the 32 buckets by page index, so consecutive pages use different
         ' locks. For example, offset 33.5 MiB is page 33, bucket 1.
         Dim bucket As Long = page \ PageSize Mod LockCount
@@ -134,7 +134,7 @@ Friend NotInheritable Class PageCache
     End Sub
 
     Friend Sub OpenDiskFile()
-        If Platform.Current <> 0 Then
+        If Platform.Current <> Platform.PlatformKind.Windows Then
             Throw New NotImplementedException()
         End If
         If Settings.DiskDirectory IsNot Nothing Then
@@ -153,7 +153,7 @@ Friend NotInheritable Class PageCache
         If _diskFile = NativeMethods.InvalidHandleValue Then
             Exit Sub
         End If
-        If Platform.Current <> 0 Then
+        If Platform.Current <> Platform.PlatformKind.Windows Then
             Throw New NotImplementedException()
         End If
 
@@ -194,7 +194,7 @@ Friend NotInheritable Class PageCache
         If _diskFile = NativeMethods.InvalidHandleValue Then
             Return False
         End If
-        If Platform.Current <> 0 Then
+        If Platform.Current <> Platform.PlatformKind.Windows Then
             Throw New NotImplementedException()
         End If
 
@@ -280,7 +280,7 @@ Friend NotInheritable Class PageCache
         End If
 
         While count > 0
-            Dim page As Long = ImageHelpers.RoundDownToMultiple(offset, CLng(PageSize))
+            Dim page As Long = ImageHelpers.RoundDownToMultiple(offset, PageSize)
             If page >= GetStoreLength() Then
                 ' This clears to the end of the whole buffer, not just to count.
                 Array.Clear(buffer, bufferOffset, buffer.Length - bufferOffset)
@@ -293,7 +293,7 @@ Friend NotInheritable Class PageCache
             ' so at most 524288 bytes come from this page.
             Dim current As Long = Math.Min(PageSize - pageOffset, CLng(count))
             SyncLock _locks(CInt(page \ PageSize Mod LockCount))
-                Array.Copy(GetPage(page), pageOffset, buffer, CLng(bufferOffset), current)
+                Array.Copy(GetPage(page), pageOffset, buffer, bufferOffset, current)
             End SyncLock
 
             offset += current
@@ -305,7 +305,7 @@ Friend NotInheritable Class PageCache
     Friend Shared Function MeasureDiskSpeed(ByVal folder As String, ByVal owner As Form) As Double
         Dim written As UInteger
         Dim newPosition As Long
-        If Platform.Current <> 0 Then
+        If Platform.Current <> Platform.PlatformKind.Windows Then
             Throw New NotImplementedException()
         End If
         Dim handle As IntPtr
@@ -325,7 +325,6 @@ Friend NotInheritable Class PageCache
         buffer = Marshal.AllocHGlobal(PageSize)
         Try
             Using progress As Form = AppIcons.ShowProgress(String.Format(ResourceStrings.GetString(258099243), Path.GetPathRoot(folder)), owner)
-                Trace.Assert(True)
                 ' 2049 one-megabyte pages are written first so the file has data to read back.
                 For i = 0 To 2048
                     NativeMethods.WriteFile(handle, buffer, PageSize, written, IntPtr.Zero)
@@ -341,7 +340,7 @@ Friend NotInheritable Class PageCache
                 Loop While elapsed < 10
                 progress.Close()
                 ' Bytes per second. For example, 500 reads in 10 s give 52428800 B/s.
-                speed = 1048576L * reads / elapsed
+                speed = PageSize * reads / elapsed
                 TraceLog.Log(ResourceStrings.GetString(258099252), Path.GetPathRoot(folder), ImageHelpers.FormatBytes(CLng(speed)), Now.Subtract(started).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return speed
             End Using
@@ -373,7 +372,7 @@ Friend NotInheritable Class PageCache
                 elapsed = Now.Subtract(started).TotalSeconds
             Loop While elapsed < 10
             progress.Close()
-            speed = 1048576L * reads / elapsed
+            speed = PageSize * reads / elapsed
             TraceLog.Log(ResourceStrings.GetString(258099301), _store.GetPath(), ImageHelpers.FormatBytes(CLng(speed)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return speed
         End Using

@@ -207,7 +207,7 @@ Partial Friend NotInheritable Class SystemReport
         End If
 
         If (IsSecure) Then
-            partition = Partitions(3)
+            partition = Partitions(RunState.Unreadable)
             If (partition.GetRangeCount() = 0) Then
                 report = report + ResourceStrings.GetString(258083835) + Environment.NewLine
             Else

@@ -8,8 +8,7 @@ Friend Module TimingCounters
 
     Friend Function ReadCounter(ByVal state As SystemReport.RunState) As Long
         SyncLock ImageCopier._currentJob
-            ' State's numeric value is used as the partition index.
-            Return ImageCopier._currentJob.Partitions(CInt(state)).GetTotalSize()
+            Return ImageCopier._currentJob.Partitions(state).GetTotalSize()
         End SyncLock
     End Function
 End Module
