@@ -1,7 +1,7 @@
 Partial Friend NotInheritable Class SystemReport
 
     ''' <summary>
-    ''' The pass a session is in. Its value indexes Partitions, Samples, Indexes and TimingCounters.Totals.
+    ''' The pass a session is in. Its value indexes Partitions, ChunkSizes, Timeouts and TimingCounters.Totals.
     ''' </summary>
     Friend Enum RunState
         None = -1

@@ -72,29 +72,29 @@ Partial Public NotInheritable Class MainForm
         Dim job As New SystemReport()
         If File.Exists(sessionFile) Then
             job.Load(sessionFile)
-            job.PrimaryBuild = New BlockStore(job.Release)
-            job.SecondaryBuild = New BlockStore(job.Build, job.PrimaryBuild.GetLength())
-            If job.IsSecure Then
+            job.Source = New BlockStore(job.SourcePath)
+            job.Image = New BlockStore(job.ImagePath, job.Source.GetLength())
+            If job.IsComplete Then
                 ReportTextBox.Text = job.BuildReport()
-                job.Modules.ForEach(Sub(target) target.Close())
+                job.Targets.ForEach(Sub(target) target.Close())
                 Return Nothing
             End If
         Else
-            job.PrimaryBuild = New BlockStore(SourceTextBox.Text)
-            job.SecondaryBuild = New BlockStore(ImageTextBox.Text, job.PrimaryBuild.GetLength())
+            job.Source = New BlockStore(SourceTextBox.Text)
+            job.Image = New BlockStore(ImageTextBox.Text, job.Source.GetLength())
             For index As Integer = 0 To 3
                 job.Partitions(index) = New PartitionInfo()
             Next
-            job.Partitions(SystemReport.RunState.FastPass).AddRange(0, job.PrimaryBuild.GetLength())
+            job.Partitions(SystemReport.RunState.FastPass).AddRange(0, job.Source.GetLength())
             job.State = SystemReport.RunState.FastPass
             job.Mode = If(BufferedCheckBox.Checked, SystemReport.LaunchMode.Buffered, SystemReport.LaunchMode.Direct)
             For Each item As ListViewItem In TargetListView.Items
-                job.Modules.Add(New CopyTarget(item.Text))
+                job.Targets.Add(New CopyTarget(item.Text))
             Next
         End If
-        job.Samples = ChunkSizes
-        job.Indexes = Timeouts
-        job.ItemCount = Retries
+        job.ChunkSizes = ChunkSizes
+        job.Timeouts = Timeouts
+        job.Retries = Retries
         job.Title = Path.GetFileName(ImageTextBox.Text)
         TraceLog.DumpListView(TargetListView)
         ImageCopier._currentJob = job
@@ -103,7 +103,7 @@ Partial Public NotInheritable Class MainForm
         Copier = New Thread(Sub()
                                 ImageCopier.CopyImage()
                                 job.Save(sessionFile)
-                                job.Modules.ForEach(Sub(target) target.Close())
+                                job.Targets.ForEach(Sub(target) target.Close())
                                 BeginInvoke(New Action(Sub() ShowReport(job)))
                             End Sub)
         Copier.IsBackground = True
@@ -123,7 +123,7 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     Private Sub ProgressTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles ProgressTimer.Tick
-        Progress.InfoPanel.SetText(ImageCopier._currentJob.DescribeModules() & Environment.NewLine & ImageHelpers.GetStatusText())
+        Progress.InfoPanel.SetText(ImageCopier._currentJob.DescribeTargets() & Environment.NewLine & ImageHelpers.GetStatusText())
         If ImageCopier._state = ImageCopier.CopyState.Finished Then
             ProgressTimer.Stop()
             Progress.InfoPanel.Progress = 100

@@ -68,7 +68,7 @@ Friend Module ImageHelpers
     Friend Function GetStatusText() As String
         Dim state As SystemReport.RunState = ImageCopier._currentJob.State
         Dim total As Long = TimingCounters.Totals(state)
-        Return String.Format("{0}: {1} of {2}, {3}/s", state, FormatBytes(total - TimingCounters.ReadCounter(state)), FormatBytes(total), FormatBytes(TimingCounters.Ticks))
+        Return String.Format("{0}: {1} of {2}, {3}/s", state, FormatBytes(total - TimingCounters.GetBytesLeft(state)), FormatBytes(total), FormatBytes(TimingCounters.BytesPerSecond))
     End Function
 
     Friend NotInheritable Class EmptyState
@@ -254,11 +254,11 @@ Friend Partial Module ImageCopier
                 block = _writeQueue.Dequeue()
             End SyncLock
             Try
-                If Not _currentJob.SecondaryBuild.TryWrite(block._offset, block._data, block._length, 0, -1) Then
+                If Not _currentJob.Image.TryWrite(block._offset, block._data, block._length, 0, -1) Then
                     _incomplete = True
                 End If
                 If _currentJob.Mode = SystemReport.LaunchMode.Direct Then
-                    For Each target As CopyTarget In _currentJob.Modules
+                    For Each target As CopyTarget In _currentJob.Targets
                         target.Write(block._data, 0, CInt(block._length))
                     Next
                 End If
@@ -284,7 +284,7 @@ Friend Partial Module ImageCopier
         SyncLock _currentJob
             mode = _currentJob.Mode
         End SyncLock
-        If mode = SystemReport.LaunchMode.Direct AndAlso _currentJob.Modules.Count > 0 Then
+        If mode = SystemReport.LaunchMode.Direct AndAlso _currentJob.Targets.Count > 0 Then
             _currentJob.TotalBytes = 0
         End If
         For phase As SystemReport.RunState = SystemReport.RunState.FastPass To SystemReport.RunState.RetryPass
@@ -317,7 +317,7 @@ Friend Partial Module ImageCopier
         End Select
         _readDone.Set()
         _writerFinished.WaitOne(-1)
-        If mode = SystemReport.LaunchMode.Buffered AndAlso Not aborted AndAlso _currentJob.Modules.Count > 0 Then
+        If mode = SystemReport.LaunchMode.Buffered AndAlso Not aborted AndAlso _currentJob.Targets.Count > 0 Then
             Try
                 CopyToTargets()
             Catch ex As CopyAbortedException
@@ -328,17 +328,17 @@ Friend Partial Module ImageCopier
         End If
         With _currentJob
             Dim hash As Byte() = Nothing
-            hash = .PrimaryBuild.ComputeMd5()
+            hash = .Source.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099827), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            hash = .SecondaryBuild.ComputeMd5()
+            hash = .Image.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            .SecondaryBuild.Close()
-            .PrimaryBuild.Close()
+            .Image.Close()
+            .Source.Close()
             If Not aborted AndAlso Not _incomplete Then
-                For Each target As CopyTarget In _currentJob.Modules
+                For Each target As CopyTarget In _currentJob.Targets
                     target.Finish()
                 Next
-                .IsSecure = True
+                .IsComplete = True
             End If
         End With
         _state = CopyState.Finished
@@ -347,7 +347,7 @@ Friend Partial Module ImageCopier
     Private Sub CopyToTargets()
         With _currentJob
             _lastSpeedBytes = .TotalBytes
-            Dim remaining As Long = .PrimaryBuild.GetLength() - .TotalBytes
+            Dim remaining As Long = .Source.GetLength() - .TotalBytes
             _lastSpeedTime = Now
             Dim buffer As Byte() = New Byte(2097151) {}
             Dim count As Long
@@ -356,10 +356,10 @@ Friend Partial Module ImageCopier
                 WaitWhilePaused()
                 count = Math.Min(remaining, CLng(buffer.Length))
                 SyncLock _currentJob
-                    If Not BlockIO.TryRead(.SecondaryBuild, .TotalBytes, buffer, count, 0, -1) Then
+                    If Not BlockIO.TryRead(.Image, .TotalBytes, buffer, count, 0, -1) Then
                         _incomplete = True
                     End If
-                    For Each target As CopyTarget In _currentJob.Modules
+                    For Each target As CopyTarget In _currentJob.Targets
                         target.Write(buffer, 0, CInt(count))
                     Next
                     remaining -= count
@@ -369,7 +369,7 @@ Friend Partial Module ImageCopier
                         Dim bytes As Long = .TotalBytes - _lastSpeedBytes
                         _lastSpeedTime = Now
                         _lastSpeedBytes = .TotalBytes
-                        TimingCounters.Ticks = CLng(bytes / elapsed.TotalSeconds)
+                        TimingCounters.BytesPerSecond = CLng(bytes / elapsed.TotalSeconds)
                     End If
                 End SyncLock
             End While
@@ -403,7 +403,7 @@ Friend Partial Module ImageCopier
         End If
         SyncLock _currentJob
             If updateSpeed Then
-                TimingCounters.Ticks = CLng(bytes / elapsed.TotalSeconds)
+                TimingCounters.BytesPerSecond = CLng(bytes / elapsed.TotalSeconds)
             End If
         End SyncLock
     End Sub
@@ -412,7 +412,7 @@ Friend Partial Module ImageCopier
         SyncLock _currentJob
             With _currentJob
                 If phase = SystemReport.RunState.FastPass Then
-                    TimingCounters.Totals(phase) = .PrimaryBuild.GetLength()
+                    TimingCounters.Totals(phase) = .Source.GetLength()
                 Else
                     TimingCounters.Totals(phase) = .Partitions(phase).GetTotalSize()
                 End If
@@ -441,21 +441,21 @@ Friend Partial Module ImageCopier
                     Dim chunkSize As Long
                     Dim timeout As Integer
                     SyncLock _currentJob
-                        chunkSize = .Samples(.State)
+                        chunkSize = .ChunkSizes(.State)
                         attempts = 0
                         If .State = SystemReport.RunState.RetryPass Then
-                            attempts = .ItemCount
+                            attempts = .Retries
                         Else
                             attempts = 1
                         End If
-                        timeout = .Indexes(.State)
+                        timeout = .Timeouts(.State)
                     End SyncLock
                     chunk = Math.Min(chunkSize, remaining)
                     block = GetBlock()
                     block._offset = offset
                     block._length = chunk
                     For attempt = 0 To CInt(attempts - 1)
-                        success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
+                        success = BlockIO.TryRead(.Source, offset, block._data, chunk, 0, timeout)
                         If success Then
                             Exit For
                         End If
@@ -501,11 +501,11 @@ Friend Partial Module ImageCopier
                     Dim retries As Long
                     Dim retryTimeout As Integer
                     SyncLock _currentJob
-                        chunkSize = .Samples(.State)
-                        retries = .ItemCount
-                        timeout = .Indexes(.State)
-                        retryChunkSize = .Samples(SystemReport.RunState.RetryPass)
-                        retryTimeout = .Indexes(SystemReport.RunState.RetryPass)
+                        chunkSize = .ChunkSizes(.State)
+                        retries = .Retries
+                        timeout = .Timeouts(.State)
+                        retryChunkSize = .ChunkSizes(SystemReport.RunState.RetryPass)
+                        retryTimeout = .Timeouts(SystemReport.RunState.RetryPass)
                     End SyncLock
                     If offset < slowZoneEnd Then
                         chunkSize = retryChunkSize
@@ -514,7 +514,7 @@ Friend Partial Module ImageCopier
                     block = GetBlock()
                     block._offset = offset
                     block._length = chunk
-                    success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, timeout)
+                    success = BlockIO.TryRead(.Source, offset, block._data, chunk, 0, timeout)
                     If Not success Then
                         If chunkSize > retryChunkSize Then
                             slowZoneEnd = offset + chunk
@@ -522,7 +522,7 @@ Friend Partial Module ImageCopier
                         chunk = Math.Min(retryChunkSize, remaining)
                         block._length = chunk
                         For attempt = 0 To CInt(retries - 1)
-                            success = BlockIO.TryRead(.PrimaryBuild, offset, block._data, chunk, 0, retryTimeout)
+                            success = BlockIO.TryRead(.Source, offset, block._data, chunk, 0, retryTimeout)
                             TraceLog.WriteRecord(ResourceStrings.GetString(258099952), offset, chunk, timeout, success, attempt, Nothing, Nothing, Nothing, Nothing, Nothing)
                             If success Then
                                 Exit For

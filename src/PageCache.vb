@@ -54,7 +54,7 @@ Friend NotInheritable Class PageCache
         Return CInt(Settings.GetMemoryBytes() \ PageSize \ LockCount) ' pages per cache
     End Function
 
-    Friend Sub FlushStore()
+    Friend Sub CloseStore()
         _store.Close()
     End Sub
 

@@ -9,20 +9,20 @@ Partial Friend NotInheritable Class SystemReport
     Friend Title As String = String.Empty
     Friend State As RunState = RunState.None
     Friend Mode As LaunchMode
-    Friend Samples As Long() = New Long(3) {}
-    Friend ItemCount As Integer
-    Friend Indexes As Integer() = New Integer(3) {}
+    Friend ChunkSizes As Long() = New Long(3) {}
+    Friend Retries As Integer
+    Friend Timeouts As Integer() = New Integer(3) {}
     Friend Protection As SecureLevel
     Friend Model As String = String.Empty
     Friend Digest As Byte() = Nothing
     Friend Partitions As PartitionInfo() = New PartitionInfo(3) {}
-    Friend PrimaryBuild As BlockStore = Nothing
-    Friend SecondaryBuild As BlockStore = Nothing
-    Friend Modules As New List(Of CopyTarget)()
+    Friend Source As BlockStore = Nothing
+    Friend Image As BlockStore = Nothing
+    Friend Targets As New List(Of CopyTarget)()
     Friend TotalBytes As Long = 0L
-    Friend IsSecure As Boolean = False
-    Friend Release As String = String.Empty
-    Friend Build As String = String.Empty
+    Friend IsComplete As Boolean = False
+    Friend SourcePath As String = String.Empty
+    Friend ImagePath As String = String.Empty
 
     ''' <summary>
     ''' Elements that must occur exactly once in a report file.
@@ -42,11 +42,11 @@ Partial Friend NotInheritable Class SystemReport
         writer.WriteStartElement(ResourceStrings.GetString(258082887))
 
         Try
-            writer.WriteElementString(ResourceStrings.GetString(258082905), CStr(IsSecure))
+            writer.WriteElementString(ResourceStrings.GetString(258082905), CStr(IsComplete))
             writer.WriteElementString(ResourceStrings.GetString(258083266), CStr(CInt(State)))
             writer.WriteElementString(ResourceStrings.GetString(258083287), CStr(CInt(Mode)))
-            writer.WriteElementString(ResourceStrings.GetString(258083308), PrimaryBuild.GetPath())
-            writer.WriteElementString(ResourceStrings.GetString(258083327), SecondaryBuild.GetPath())
+            writer.WriteElementString(ResourceStrings.GetString(258083308), Source.GetPath())
+            writer.WriteElementString(ResourceStrings.GetString(258083327), Image.GetPath())
             writer.WriteElementString(ResourceStrings.GetString(258083314), CStr(CInt(Protection)))
             writer.WriteElementString(ResourceStrings.GetString(258082847), Model)
 
@@ -65,7 +65,7 @@ Partial Friend NotInheritable Class SystemReport
                 writer.WriteEndElement()
             Next
 
-            For Each target As CopyTarget In Modules
+            For Each target As CopyTarget In Targets
                 target.WriteXml(writer)
             Next
 
@@ -118,11 +118,11 @@ Partial Friend NotInheritable Class SystemReport
                 End If
             Next
 
-            IsSecure = CBool(root.SelectSingleNode(ResourceStrings.GetString(258082905)).InnerText)
-            Release = root.SelectSingleNode(ResourceStrings.GetString(258083308)).InnerText
-            Build = root.SelectSingleNode(ResourceStrings.GetString(258083327)).InnerText
-            PrimaryBuild = Nothing
-            SecondaryBuild = Nothing
+            IsComplete = CBool(root.SelectSingleNode(ResourceStrings.GetString(258082905)).InnerText)
+            SourcePath = root.SelectSingleNode(ResourceStrings.GetString(258083308)).InnerText
+            ImagePath = root.SelectSingleNode(ResourceStrings.GetString(258083327)).InnerText
+            Source = Nothing
+            Image = Nothing
             State = CType(CInt(root.SelectSingleNode(ResourceStrings.GetString(258083266)).InnerText), RunState)
             Mode = CType(CInt(root.SelectSingleNode(ResourceStrings.GetString(258083287)).InnerText), LaunchMode)
             Protection = CType(CInt(root.SelectSingleNode(ResourceStrings.GetString(258083314)).InnerText), SecureLevel)
@@ -137,7 +137,7 @@ Partial Friend NotInheritable Class SystemReport
             Next
 
             For Each targetNode As XmlNode In root.SelectNodes(ResourceStrings.GetString(258102606))
-                Modules.Add(CopyTargets.FromXml(targetNode))
+                Targets.Add(CopyTargets.FromXml(targetNode))
             Next
 
         Finally
@@ -180,11 +180,11 @@ Partial Friend NotInheritable Class SystemReport
         Dim report As String = String.Empty
 
         report = report + ResourceStrings.GetString(258083673) + Title + Environment.NewLine + Environment.NewLine
-        report = report + ResourceStrings.GetString(258113526) + PrimaryBuild.GetDescription() + Environment.NewLine
-        report = report + ResourceStrings.GetString(258111762) + SecondaryBuild.GetDescription() + Environment.NewLine
+        report = report + ResourceStrings.GetString(258113526) + Source.GetDescription() + Environment.NewLine
+        report = report + ResourceStrings.GetString(258111762) + Image.GetDescription() + Environment.NewLine
 
         report += ResourceStrings.GetString(258083689)
-        If (IsSecure) Then
+        If (IsComplete) Then
             report += ResourceStrings.GetString(258083702)
         Else
             report += ResourceStrings.GetString(258083719)
@@ -200,13 +200,13 @@ Partial Friend NotInheritable Class SystemReport
 
         Dim partition As PartitionInfo
 
-        If (IsSecure) Then
-            For Each target As CopyTarget In Modules
+        If (IsComplete) Then
+            For Each target As CopyTarget In Targets
                 report = report + target.GetName() + ResourceStrings.GetString(258083817) + BitConverter.ToString(target.GetHash()).Replace(ResourceStrings.GetString(258100939), String.Empty) + Environment.NewLine
             Next
         End If
 
-        If (IsSecure) Then
+        If (IsComplete) Then
             partition = Partitions(RunState.Unreadable)
             If (partition.GetRangeCount() = 0) Then
                 report = report + ResourceStrings.GetString(258083835) + Environment.NewLine
@@ -226,7 +226,7 @@ Partial Friend NotInheritable Class SystemReport
     ''' Describe the targets of the session.
     ''' </summary>
     ''' <returns>Description text.</returns>
-    Friend Function DescribeModules() As String
+    Friend Function DescribeTargets() As String
 
         Dim text As String = String.Empty
 
@@ -239,16 +239,16 @@ Partial Friend NotInheritable Class SystemReport
                 Throw New AppIcons.UnsupportedPlatformException()
         End Select
 
-        If (Modules.Count = 0) Then
+        If (Targets.Count = 0) Then
             text += ResourceStrings.GetString(258083506)
         Else
-            For Each target As CopyTarget In Modules
+            For Each target As CopyTarget In Targets
                 text = text + target.GetName() + ResourceStrings.GetString(258099089)
             Next
 
             text = text.TrimEnd(New Char() {" "c, ","c}) + " "
 
-            If (Modules.Count = 1) Then
+            If (Targets.Count = 1) Then
                 text += ResourceStrings.GetString(258083521)
             Else
                 text += ResourceStrings.GetString(258083556)

@@ -9,17 +9,17 @@ Public Class CopyTests
         ImageCopier.CopyImage()
 
         Dim job As SystemReport = ImageCopier._currentJob
-        Assert.True(job.IsSecure)
+        Assert.True(job.IsComplete)
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(image))
         Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
-        Assert.Equal(Md5(source), job.Modules(0).GetHash())
+        Assert.Equal(Md5(source), job.Targets(0).GetHash())
         Assert.Equal(0, job.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
 
         For Each mode As SystemReport.LaunchMode In {SystemReport.LaunchMode.Direct, SystemReport.LaunchMode.Buffered}
             ImageCopier._currentJob = NewJob(RandomFile("full.src", 1048576 + 700), TempPath("full.img"), mode, "/dev/full")
             ImageCopier.CopyImage()
-            Assert.False(ImageCopier._currentJob.IsSecure)
-            ImageCopier._currentJob.Modules(0).Close()
+            Assert.False(ImageCopier._currentJob.IsComplete)
+            ImageCopier._currentJob.Targets(0).Close()
         Next
     End Sub
 
@@ -60,15 +60,15 @@ Public Class CopyTests
         job.Partitions(3).AddRange(3072, 512)
         job.State = SystemReport.RunState.RetryPass
         job.TotalBytes = 2048
-        job.Modules(0).Write(New Byte() {1, 2, 3}, 0, 3)
-        job.Modules(0).Finish()
+        job.Targets(0).Write(New Byte() {1, 2, 3}, 0, 3)
+        job.Targets(0).Finish()
         job.Save(image & ".xml")
 
         Dim loaded As New SystemReport()
         loaded.Load(image & ".xml")
 
-        Assert.Equal(source, loaded.Release)
-        Assert.Equal(image, loaded.Build)
+        Assert.Equal(source, loaded.SourcePath)
+        Assert.Equal(image, loaded.ImagePath)
         Assert.Equal(SystemReport.RunState.RetryPass, loaded.State)
         Assert.Equal(SystemReport.LaunchMode.Buffered, loaded.Mode)
         Assert.Equal(2048L, loaded.TotalBytes)
@@ -77,8 +77,8 @@ Public Class CopyTests
         Assert.Equal(512L, loaded.Partitions(1).GetRanges()(0).GetOffset())
         Assert.Equal(1024L, loaded.Partitions(1).GetTotalSize())
         Assert.Equal(3072L, loaded.Partitions(3).GetRanges()(0).GetOffset())
-        Assert.Equal(job.Modules(0).GetName(), loaded.Modules(0).GetName())
-        Assert.Equal(job.Modules(0).GetHash(), loaded.Modules(0).GetHash())
+        Assert.Equal(job.Targets(0).GetName(), loaded.Targets(0).GetName())
+        Assert.Equal(job.Targets(0).GetHash(), loaded.Targets(0).GetHash())
     End Sub
 
     <Fact>

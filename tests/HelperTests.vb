@@ -14,7 +14,7 @@ Public Class HelperTests
         Assert.Equal(New Byte(103) {}, buffer.Skip(96).Take(104))
 
         cache.WriteBlock(1000, New Byte() {1, 2, 3}, 3, 0)
-        cache.FlushStore()
+        cache.CloseStore()
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(file).Skip(1000).Take(3))
     End Sub
 

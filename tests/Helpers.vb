@@ -21,20 +21,20 @@ Friend Module Helpers
 
     Friend Function NewJob(ByVal source As String, ByVal image As String, ByVal mode As SystemReport.LaunchMode, ByVal ParamArray targets As String()) As SystemReport
         Dim job As New SystemReport()
-        job.PrimaryBuild = New BlockStore(source)
-        job.SecondaryBuild = New BlockStore(image, job.PrimaryBuild.GetLength())
+        job.Source = New BlockStore(source)
+        job.Image = New BlockStore(image, job.Source.GetLength())
         For index As Integer = 0 To 3
             job.Partitions(index) = New PartitionInfo()
         Next
-        job.Partitions(0).AddRange(0, job.PrimaryBuild.GetLength())
+        job.Partitions(0).AddRange(0, job.Source.GetLength())
         job.State = SystemReport.RunState.FastPass
         job.Mode = mode
         For Each target As String In targets
-            job.Modules.Add(New CopyTarget(target))
+            job.Targets.Add(New CopyTarget(target))
         Next
-        job.Samples = MainForm.ChunkSizes
-        job.Indexes = MainForm.Timeouts
-        job.ItemCount = MainForm.Retries
+        job.ChunkSizes = MainForm.ChunkSizes
+        job.Timeouts = MainForm.Timeouts
+        job.Retries = MainForm.Retries
         Return job
     End Function
 

@@ -31,10 +31,10 @@ Public Class MainFormTests
 
         Dim session As New SystemReport()
         session.Load(image & ".xml")
-        Assert.True(session.IsSecure)
+        Assert.True(session.IsComplete)
         Assert.Equal(SystemReport.LaunchMode.Buffered, session.Mode)
         Assert.Equal(0, session.Partitions(SystemReport.RunState.Unreadable).GetRangeCount())
-        Assert.Equal(Md5(source), session.Modules(0).GetHash())
+        Assert.Equal(Md5(source), session.Targets(0).GetHash())
     End Sub
 
     <Fact>
@@ -63,7 +63,7 @@ Public Class MainFormTests
 
         Dim session As New SystemReport()
         session.Load(image & ".xml")
-        Assert.True(session.IsSecure)
-        Assert.Equal(Md5(source), session.Modules(0).GetHash())
+        Assert.True(session.IsComplete)
+        Assert.Equal(Md5(source), session.Targets(0).GetHash())
     End Sub
 End Class
