@@ -106,7 +106,7 @@ Friend NotInheritable Class ArrayPool(Of T0)
     ''' </summary>
     ''' <param name="buffer"></param>
     ''' <remarks></remarks>
-    Friend Overrides Sub [Return](ByVal buffer() As T0, ByVal ct_outstanding As Integer, Optional ByVal do_clear_buffer_contents_array As Boolean = True)
+    Friend Overrides Sub [Return](ByVal buffer() As T0, ByVal max_wait_time As Integer, Optional ByVal do_clear_buffer_contents_array As Boolean = True)
         If buffer Is Nothing Then Return
         Dim buffer_len As Integer = buffer.Length
         If buffer_len = 0 Then Return
@@ -122,23 +122,23 @@ Friend NotInheritable Class ArrayPool(Of T0)
             buffer_queue = Me.m_buffer_queues.GetOrAdd(buffer_len, New ArrayBucket(Of T0())(Me.m_max_ct_buffers_per_size))
         End If
 
-        buffer_queue.Put(buffer, ct_outstanding)
+        buffer_queue.Put(buffer, max_wait_time)
         Return
     End Sub
-    Friend Overrides Sub ReturnRange(ByVal buffer()() As T0, ByVal start_ix As Integer, ByVal end_ix As Integer, ByVal ct_outstanding As Integer)
+    Friend Overrides Sub ReturnRange(ByVal buffer()() As T0, ByVal start_ix As Integer, ByVal end_ix As Integer, ByVal max_wait_time As Integer)
         If buffer Is Nothing OrElse UBound(buffer) < 0 Then Return
         For ix = start_ix To end_ix
-            [Return](buffer(ix), ct_outstanding)
+            [Return](buffer(ix), max_wait_time)
             buffer(ix) = Nothing
         Next
         Return
     End Sub
-    Friend Overrides Sub ReturnAll(ByVal buffer()() As T0, ByVal ct_outstanding As Integer)
+    Friend Overrides Sub ReturnAll(ByVal buffer()() As T0, ByVal max_wait_time As Integer)
         If buffer Is Nothing OrElse UBound(buffer) < 0 Then Return
-        ReturnRange(buffer, 0, UBound(buffer), ct_outstanding)
+        ReturnRange(buffer, 0, UBound(buffer), max_wait_time)
         Return
     End Sub
-    Friend Overrides Function RentMany(ByVal ct_buffers As Integer, ByVal buffer_length As Integer, ByVal ct_outstanding As Integer) As T0()()
+    Friend Overrides Function RentMany(ByVal ct_buffers As Integer, ByVal buffer_length As Integer, ByVal max_wait_time As Integer) As T0()()
         'Create an array of buffers
         'and return to the caller.
         Dim buffer_array(ct_buffers - 1)() As T0
@@ -147,7 +147,7 @@ Friend NotInheritable Class ArrayPool(Of T0)
         If Not Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) Then GoTo run_out
         Do
             If ix >= ct_buffers Then GoTo done
-            If Not buffer_queue.TryTake(buffer_array(ix), ct_outstanding) Then GoTo run_out
+            If Not buffer_queue.TryTake(buffer_array(ix), max_wait_time) Then GoTo run_out
             ix += 1
         Loop
 run_out:
@@ -159,10 +159,10 @@ run_out:
 done:
         Return buffer_array
     End Function
-    Friend Overrides Function Rent(ByVal buffer_length As Integer, ByVal ct_outstanding As Integer) As T0()
+    Friend Overrides Function Rent(ByVal buffer_length As Integer, ByVal max_wait_time As Integer) As T0()
         Dim buffer(-1) As T0
         Dim buffer_queue As ArrayBucket(Of T0()) = Nothing
-        If Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) AndAlso buffer_queue.TryTake(buffer, ct_outstanding) Then
+        If Me.m_buffer_queues.TryGetValue(buffer_length, buffer_queue) AndAlso buffer_queue.TryTake(buffer, max_wait_time) Then
             Return buffer
         End If
         'buffer queue was empty or not defined for buffers this length. Construct directly

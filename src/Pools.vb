@@ -13,11 +13,11 @@ End Class
 ''' Base of ArrayPool.
 ''' </summary>
 Friend MustInherit Class ArrayPoolBase(Of T0)
-    Friend MustOverride Sub [Return](ByVal buffer() As T0, ByVal ct_outstanding As Integer, Optional ByVal do_clear_buffer_contents_array As Boolean = True)
-    Friend MustOverride Sub ReturnRange(ByVal buffer()() As T0, ByVal start_ix As Integer, ByVal end_ix As Integer, ByVal ct_outstanding As Integer)
-    Friend MustOverride Sub ReturnAll(ByVal buffer()() As T0, ByVal ct_outstanding As Integer)
-    Friend MustOverride Function RentMany(ByVal ct_buffers As Integer, ByVal buffer_length As Integer, ByVal ct_outstanding As Integer) As T0()()
-    Friend MustOverride Function Rent(ByVal buffer_length As Integer, ByVal ct_outstanding As Integer) As T0()
+    Friend MustOverride Sub [Return](ByVal buffer() As T0, ByVal max_wait_time As Integer, Optional ByVal do_clear_buffer_contents_array As Boolean = True)
+    Friend MustOverride Sub ReturnRange(ByVal buffer()() As T0, ByVal start_ix As Integer, ByVal end_ix As Integer, ByVal max_wait_time As Integer)
+    Friend MustOverride Sub ReturnAll(ByVal buffer()() As T0, ByVal max_wait_time As Integer)
+    Friend MustOverride Function RentMany(ByVal ct_buffers As Integer, ByVal buffer_length As Integer, ByVal max_wait_time As Integer) As T0()()
+    Friend MustOverride Function Rent(ByVal buffer_length As Integer, ByVal max_wait_time As Integer) As T0()
     Friend MustOverride Sub Clear()
 End Class
 
