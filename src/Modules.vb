@@ -19,7 +19,7 @@ Friend Module ImageHelpers
         Dim len As Integer = Name.Length + 2
         'loop over all arguments to see which were defined in the command line where the program was started
         For Each arg In System.Environment.GetCommandLineArgs
-            mid = Microsoft.VisualBasic.Left((arg.ToUpperInvariant), len)
+            mid = Microsoft.VisualBasic.Left(arg.ToUpperInvariant(), len)
             'if a match, then get the value and return true
             If mid = "/" + Name + "=" Or mid = "-" + Name + "=" Then
                 value = arg.Remove(0, len)
@@ -204,8 +204,7 @@ Friend Partial Module ImageCopier
         Dim block As CopyBlock = Nothing
         SyncLock _freeBlocks
             If _freeBlocks.Count = 0 Then
-                block = New CopyBlock()
-                Return block
+                Return New CopyBlock()
             End If
             block = _freeBlocks(0)
             _freeBlocks.RemoveAt(0)
@@ -248,7 +247,6 @@ Friend Partial Module ImageCopier
                 _writerFinished.Set()
                 Return
             End If
-            block = Nothing
             SyncLock _writeQueue
                 Trace.Assert(_writeQueue.Count > 0)
                 block = _writeQueue.Dequeue()
@@ -327,8 +325,7 @@ Friend Partial Module ImageCopier
             End Try
         End If
         With _currentJob
-            Dim hash As Byte() = Nothing
-            hash = .Source.ComputeMd5()
+            Dim hash As Byte() = .Source.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099827), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             hash = .Image.ComputeMd5()
             TraceLog.WriteRecord(ResourceStrings.GetString(258099864), BitConverter.ToString(hash), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -442,7 +439,6 @@ Friend Partial Module ImageCopier
                     Dim timeout As Integer
                     SyncLock _currentJob
                         chunkSize = .ChunkSizes(.State)
-                        attempts = 0
                         If .State = SystemReport.RunState.RetryPass Then
                             attempts = .Retries
                         Else
